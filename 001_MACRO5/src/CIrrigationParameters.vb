@@ -1,0 +1,187 @@
+Option Strict Off
+Option Explicit On
+Option Compare Binary
+''' <summary>
+''' Irrigation settings for one run. The header row is in Irrigation and the individual events are
+''' in [Irrigation()], both keyed by R_ID.
+''' </summary>
+<Serializable()> Public Class CIrrigationParameters
+    Private mvarIrryears As Short
+    Private mvarNirr As Short
+    Private mvarCritdef As Single
+    Private mvarIrrsame As Boolean
+    Private mvarIrrigations As collIrrigationYears
+    Private m_MySimulation As CMACROSimulation
+    Private m_AppMethod As String
+    Public Property ApplicationMethod() As String
+        Get
+            ApplicationMethod = m_AppMethod
+        End Get
+        Set(ByVal Value As String)
+            m_AppMethod = Value
+        End Set
+    End Property
+    Public Sub New(ByVal sim As CMACROSimulation)
+        mvarIrrigations = New collIrrigationYears
+        m_MySimulation = sim
+    End Sub
+    Public Property IrrigationYears() As collIrrigationYears
+        Get
+            IrrigationYears = mvarIrrigations
+        End Get
+        Set(ByVal Value As collIrrigationYears)
+            mvarIrrigations = Value
+        End Set
+    End Property
+
+    Public Property Irrsame() As Boolean
+
+        Get
+
+            Irrsame = mvarIrrsame
+
+        End Get
+
+        Set(ByVal Value As Boolean)
+
+            mvarIrrsame = Value
+
+        End Set
+
+    End Property
+
+    Public Property Critdef() As Single
+        Get
+            Critdef = mvarCritdef
+        End Get
+        Set(ByVal Value As Single)
+            mvarCritdef = Value
+        End Set
+    End Property
+
+    Public Property Nirr() As Short
+
+        Get
+
+            Nirr = mvarNirr
+
+        End Get
+
+        Set(ByVal Value As Short)
+
+            mvarNirr = Value
+
+        End Set
+
+    End Property
+
+    Public Property Irryears() As Short
+
+        Get
+
+            Irryears = mvarIrryears
+
+        End Get
+
+        Set(ByVal Value As Short)
+
+            mvarIrryears = Value
+
+        End Set
+
+    End Property
+
+    Public Overridable Sub SaveIrrigation()
+        Dim rs As ADODB.Recordset
+        Dim i As Short
+        Dim Ir As Short
+        Dim NIr As Short
+        Dim IIr As Short
+        rs = New ADODB.Recordset
+        ' If a header row exists for this run, delete the current one before a new header is
+        ' added.
+        rs.Open("SELECT * FROM Irrigation WHERE R_ID=" & CStr(m_MySimulation.RunID), m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+        If Not rs.EOF Then
+            rs.Delete()
+            rs.Close()
+        Else
+            rs.Close()
+        End If
+
+        'Open the recordset via the sql statement
+        rs.Open("SELECT * FROM [Irrigation()] WHERE R_ID=" & CStr(m_MySimulation.RunID), m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+        ' Delete every event row for the run, stepping past each deleted row.
+        Do Until rs.EOF
+            rs.Delete()
+            rs.MoveNext()
+        Loop
+        rs.Close()
+
+        'Open the recordsets to add the records
+        rs.Open("SELECT * FROM Irrigation", m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+        rs.AddNew()
+        rs.Fields("R_ID").Value = m_MySimulation.RunID
+        rs.Fields("critdef").Value = mvarCritdef
+        rs.Fields("IRRYEARS").Value = mvarIrryears
+        ' IRRSAME is written as 0 whatever Irrsame holds.
+        rs.Fields("IRRSAME").Value = 0
+        ' NIRR is the event count of the first year, so IrrigationYears must hold at least one
+        ' year.
+        rs.Fields("NIRR").Value = mvarIrrigations.Item(1).Irrigations.Count()
+
+        rs.Update()
+        rs.Close()
+
+        NIr = mvarIrrigations.Count()
+
+        rs.Open("SELECT * FROM [Irrigation()]", m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+        ' Each event row takes its irryear from its own IrrYear, not from Ir. LoadIrrigation finds
+        ' events by IRRYEAR = 1..IRRYEARS, so the two must match for a round trip.
+        For Ir = 1 To NIr 'Save an Irrigation Year
+            IIr = mvarIrrigations.Item(Ir).Irrigations.Count()
+            For i = 1 To IIr 'Save each irrigation in each year
+                rs.AddNew()
+                mvarIrrigations.Item(Ir).Irrigations(i).Save(rs, m_MySimulation.RunID)
+            Next i
+        Next Ir
+        rs.Close()
+
+
+    End Sub
+
+    Public Overridable Sub LoadIrrigation()
+        Dim rs As ADODB.Recordset
+        Dim A As Short
+        Dim mvaririgation As CIrrigationYear
+        rs = New ADODB.Recordset
+        ' A header row must exist for the run, because its fields are read without an EOF check.
+        rs.Open("SELECT * FROM [Irrigation] where R_ID=" & CStr(m_MySimulation.RunID), m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+
+        ' NIRR is not read back, so Nirr keeps whatever value it had.
+        mvarCritdef = rs.Fields("Critdef").Value
+        mvarIrrsame = rs.Fields("irrsame").Value
+        mvarIrryears = rs.Fields("IRRYEARS").Value
+        ' Any years held before loading are dropped.
+        mvarIrrigations = New collIrrigationYears
+        rs.Close()
+
+        ' One year is created for each value 1..IRRYEARS. A year with no rows stays empty, and
+        ' IRRYEARS = 0 loads no years.
+        For A = 1 To mvarIrryears
+            mvaririgation = mvarIrrigations.Add("")
+            mvaririgation.Irrigations = New collIrrigations
+            'Open the recordset via the sql statement
+            rs.Open("SELECT * FROM [Irrigation()] WHERE R_ID=" & CStr(m_MySimulation.RunID) & " AND IRRYEAR=" & CStr(A) & " ORDER BY Irrig_no", m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+            ' The query orders rows by Irrig_no, so events are added in event-number order.
+            If Not rs.EOF Then
+                rs.MoveFirst()
+            End If
+            Do Until rs.EOF
+                mvaririgation.Irrigations.Add(rs.Fields("Irrig_no").Value, rs.Fields("IRRDAY").Value, rs.Fields("AMIR").Value, rs.Fields("IRRSTART").Value, rs.Fields("IRREND").Value, rs.Fields("ZFINT").Value, rs.Fields("CONCI").Value, rs.Fields("IRRYEAR").Value, "")
+                rs.MoveNext()
+            Loop 'Close recordsets
+            rs.Close()
+        Next A
+    End Sub
+
+End Class

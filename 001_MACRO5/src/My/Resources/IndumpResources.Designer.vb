@@ -1,0 +1,86 @@
+Option Strict On
+Option Explicit On
+
+Namespace My.Resources
+    
+    '''<summary>
+    '''  A strongly-typed resource class, for looking up localized strings, etc.
+    '''</summary>
+    <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "2.0.0.0"),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
+    Friend Class IndumpResources
+        
+        Private Shared resourceMan As Global.System.Resources.ResourceManager
+        
+        Private Shared resourceCulture As Global.System.Globalization.CultureInfo
+        
+        <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1811:AvoidUncalledPrivateCode")>  _
+        Friend Sub New()
+            MyBase.New
+        End Sub
+        
+        '''<summary>
+        '''  Returns the cached ResourceManager instance used by this class.
+        '''</summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Friend Shared ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("MACRO5.IndumpResources", GetType(IndumpResources).Assembly)
+                    resourceMan = temp
+                End If
+                Return resourceMan
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Overrides the current thread's CurrentUICulture property for all
+        '''  resource lookups using this strongly typed resource class.
+        '''</summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Friend Shared Property Culture() As Global.System.Globalization.CultureInfo
+            Get
+                Return resourceCulture
+            End Get
+            Set
+                resourceCulture = value
+            End Set
+        End Property
+        
+        Friend Shared ReadOnly Property strOutputNamesD() As String
+            Get
+                Return ResourceManager.GetString("strOutputNamesD", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property strOutputNamesG() As String
+            Get
+                Return ResourceManager.GetString("strOutputNamesG", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property strOutputNamesT() As String
+            Get
+                Return ResourceManager.GetString("strOutputNamesT", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property strOutputNamesX() As String
+            Get
+                Return ResourceManager.GetString("strOutputNamesX", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property strParameterInfo() As String
+            Get
+                Return ResourceManager.GetString("strParameterInfo", resourceCulture)
+            End Get
+        End Property
+        
+        Friend Shared ReadOnly Property strParameterNamesAndGroups() As String
+            Get
+                Return ResourceManager.GetString("strParameterNamesAndGroups", resourceCulture)
+            End Get
+        End Property
+    End Class
+End Namespace
