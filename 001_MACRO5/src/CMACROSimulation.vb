@@ -973,7 +973,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
             If .GetOutput("THETA").Selected Then AddLayeredIndex(.GetOutput("THETA"), 1, varnumbers, count)
             If .GetOutput("THETI").Selected Then AddLayeredIndex(.GetOutput("THETI"), 201, varnumbers, count)
             If .GetOutput("THETT").Selected Then AddLayeredIndex(.GetOutput("THETT"), 401, varnumbers, count)
-            If .GetOutput("TMPOR").Selected Then AddLayeredIndex(.GetOutput("TMPOR"), 401, varnumbers, count)
+            If .GetOutput("TMPOR").Selected Then AddLayeredIndex(.GetOutput("TMPOR"), 601, varnumbers, count)
             If .GetOutput("CPSI").Selected Then AddLayeredIndex(.GetOutput("CPSI"), 801, varnumbers, count)
             If .GetOutput("ZUPTAKE").Selected Then AddLayeredIndex(.GetOutput("ZUPTAKE"), 1001, varnumbers, count)
             If .GetOutput("RAIN").Selected Then AddSingleIndex(.GetOutput("RAIN"), 1201, varnumbers, count)
@@ -1122,7 +1122,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
             If .GetOutput("GLOBAL").Selected Then AddSingleIndex(.GetOutput("GSTOT"), 609, varnumbers, p)
             If .GetOutput("SFLOW").Selected Then AddLayeredIndex(.GetOutput("SFLOW"), 610, varnumbers, p)
             If .GetOutput("SFLOWOUT").Selected Then AddLayeredIndex(.GetOutput("SFLOWOUT"), 810, varnumbers, p)
-            If .GetOutput("CEXCH").Selected Then AddLayeredIndex(.GetOutput("CEXCH"), 1011, varnumbers, p)
+            If .GetOutput("CEXCH").Selected Then AddLayeredIndex(.GetOutput("CEXCH"), 1010, varnumbers, p)
             If .GetOutput("DEGMIC").Selected Then AddLayeredIndex(.GetOutput("DEGMIC"), 1210, varnumbers, p)
             If .GetOutput("DEGMAC").Selected Then AddLayeredIndex(.GetOutput("DEGMAC"), 1410, varnumbers, p)
             If .GetOutput("SOLIMOB").Selected Then AddLayeredIndex(.GetOutput("SOLIMOB"), 1610, varnumbers, p)
@@ -1182,7 +1182,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
             If .GetOutput("PAMT").Selected Then AddLayeredIndex(.GetOutput("PAMT"), 811, varnumbers, p)
             If .GetOutput("CAMT").Selected Then AddLayeredIndex(.GetOutput("CAMT"), 1011, varnumbers, p)
             If .GetOutput("SAMS").Selected Then AddSingleIndex(.GetOutput("SAMS"), 1211, varnumbers, p)
-            If .GetOutput("CDEG").Selected Then AddSingleIndex(.GetOutput("CDEG"), 121, varnumbers, p)
+            If .GetOutput("CDEG").Selected Then AddSingleIndex(.GetOutput("CDEG"), 1212, varnumbers, p)
             If .GetOutput("DRAINLOS").Selected Then AddSingleIndex(.GetOutput("DRAINLOS"), 1213, varnumbers, p)
             If .GetOutput("DSOLTOSS").Selected Then AddSingleIndex(.GetOutput("DSOLTOSS"), 1214, varnumbers, p)
             If .GetOutput("DSOLTMIC").Selected Then AddSingleIndex(.GetOutput("DSOLTMIC"), 1215, varnumbers, p)
@@ -1320,7 +1320,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
         ' The count 136 is fixed, not taken from the number of rows read.
         strIndex = "8       " & CStr(136) & vbCrLf
         values(groupitems) = pointer
-        My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath + "\tmp.txt", Microsoft.VisualBasic.FileIO.UIOption.OnlyErrorDialogs, Microsoft.VisualBasic.FileIO.RecycleOption.DeletePermanently)
+        My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath + "\tmp.txt")
         WriteParameterIndex = strIndex & WriteIntegerArray(8, values)
     End Function
 
@@ -1453,7 +1453,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
             End While
         End Using
 
-        My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath + "\tmp.txt", Microsoft.VisualBasic.FileIO.UIOption.OnlyErrorDialogs, Microsoft.VisualBasic.FileIO.RecycleOption.DeletePermanently)
+        My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath + "\tmp.txt")
         NumberOfParameters = pointer
 
     End Function
@@ -1570,10 +1570,10 @@ Partial Public Class CMACROSimulation : Implements ICloneable
             'index to last value output 
             rv = CShort(ItemsPerLine * (k - 1))
             For i = 1 To ItemsPerLine - 1
-                strResult = strResult & Replace(Format(Values(rv + i + LBound(Values) - 1), fm), ",", ".") & " "
+                strResult = strResult & Replace(Strings.Format(Values(rv + i + LBound(Values) - 1), fm), ",", ".") & " "
             Next
             'output value number ItemsPerline 
-            strResult = strResult & Replace(Format(Values(rv + ItemsPerLine + LBound(Values) - 1), fm), ",", ".") & vbCrLf
+            strResult = strResult & Replace(Strings.Format(Values(rv + ItemsPerLine + LBound(Values) - 1), fm), ",", ".") & vbCrLf
         Next
 
         'write partial line of data, if needed 
@@ -1581,10 +1581,10 @@ Partial Public Class CMACROSimulation : Implements ICloneable
             'index to last value output 
             rv = CShort(XF * ItemsPerLine)
             For i = 1 To n - 1
-                strResult = strResult & Replace(Format(Values(rv + i - 1), fm) & " ", ",", ".")
+                strResult = strResult & Replace(Strings.Format(Values(rv + i - 1), fm) & " ", ",", ".")
             Next
             'output final value
-            strResult = strResult & Replace(Format(Values(rv + n - 1), fm), ",", ".") & vbCrLf
+            strResult = strResult & Replace(Strings.Format(Values(rv + n - 1), fm), ",", ".") & vbCrLf
         End If
         WriteParameterArray = strResult
 

@@ -775,17 +775,29 @@
             i += 1
 
             ' CInt throws InvalidCastException if the NTILL field is not numeric.
+            ' The writer groups the rows by field (tag, entry number, value), so each field is read
+            ' for every entry in turn, from column 2.
             For n = 1 To CInt(.NTill)
                 .TillageData.Add()
-                .TillageData(n).TAscale = str(i, 1)
+            Next n
+            For n = 1 To CInt(.NTill)
+                .TillageData(n).TAscale = str(i, 2)
                 i += 1
-                .TillageData(n).TillCons = str(i, 1)
+            Next n
+            For n = 1 To CInt(.NTill)
+                .TillageData(n).TillCons = str(i, 2)
                 i += 1
-                .TillageData(n).TillDay = str(i, 1)
+            Next n
+            For n = 1 To CInt(.NTill)
+                .TillageData(n).TillDay = str(i, 2)
                 i += 1
-                .TillageData(n).TillInt = str(i, 1)
+            Next n
+            For n = 1 To CInt(.NTill)
+                .TillageData(n).TillInt = str(i, 2)
                 i += 1
-                .TillageData(n).TillLay = str(i, 1)
+            Next n
+            For n = 1 To CInt(.NTill)
+                .TillageData(n).TillLay = str(i, 2)
                 i += 1
             Next n
             ' Steps back onto the last row consumed. With NTill of 0, that is the ZNSEAL row.

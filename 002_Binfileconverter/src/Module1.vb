@@ -33,7 +33,7 @@ Module Module1
         If My.Computer.FileSystem.FileExists(errFileName) Then
             ' Every later write appends, so without this delete, messages from earlier runs would
             ' remain.
-            My.Computer.FileSystem.DeleteFile(errFileName, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
+            My.Computer.FileSystem.DeleteFile(errFileName)
         End If
 
         Try

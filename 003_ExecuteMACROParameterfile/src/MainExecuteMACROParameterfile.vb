@@ -94,7 +94,7 @@ Module MainExecuteMACROParameterFile
                         If My.Computer.FileSystem.FileExists(My.Application.Info.DirectoryPath & "\run_time.txt") Then
                             ' Removes the last run's run_time.txt so the tick handler does not
                             ' report stale progress before the model writes a new one.
-                            My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath & "\run_time.txt", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
+                            My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath & "\run_time.txt")
                         End If
 
                         '++Start tick handler for progress
@@ -114,8 +114,8 @@ Module MainExecuteMACROParameterFile
                         ' the log only after the output file.
                         If My.Computer.FileSystem.FileExists(My.Application.Info.DirectoryPath & "\macro_log.txt") Then
                             If My.Computer.FileSystem.FileExists(m_sim.Setup.MACROOutputFile) Then
-                                My.Computer.FileSystem.DeleteFile(m_sim.Setup.MACROOutputFile, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
-                                My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath & "\macro_log.txt", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
+                                My.Computer.FileSystem.DeleteFile(m_sim.Setup.MACROOutputFile)
+                                My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath & "\macro_log.txt")
                             End If
                         End If
                     Catch ex As Exception
@@ -134,7 +134,7 @@ Module MainExecuteMACROParameterFile
         Try
             ' Reached only by paths that did not return early. Any delete error is ignored.
             If My.Computer.FileSystem.FileExists(My.Application.Info.DirectoryPath & "\macro.sta") Then
-                My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath & "\macro.sta", FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
+                My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath & "\macro.sta")
             End If
         Catch
         End Try
