@@ -10,17 +10,15 @@ Module Module1
         Dim startJulian As Long = -99
         Dim endJulian As Long = -99
 
-        ' Replace is case-sensitive here, so lower-casing lets ".BIN" names still map to .csv and
-        ' .err.
-        cmdArgs(0) = LCase(cmdArgs(0))
-
+        ' The name keeps its case, which a case-sensitive file system needs; Replace ignores case,
+        ' so ".BIN" names still map to .csv and .err.
         Dim UnableToProcess As String = ""
 
         ' Paths are built from the executable's folder, not the current directory.
         binFileName = My.Application.Info.DirectoryPath & "\" & cmdArgs(0)
 
-        Dim csvFileName As String = My.Application.Info.DirectoryPath & "\" & Replace(cmdArgs(0), ".bin", ".csv")
-        Dim errFileName As String = My.Application.Info.DirectoryPath & "\" & Replace(cmdArgs(0), ".bin", ".err")
+        Dim csvFileName As String = My.Application.Info.DirectoryPath & "\" & Replace(cmdArgs(0), ".bin", ".csv", , , CompareMethod.Text)
+        Dim errFileName As String = My.Application.Info.DirectoryPath & "\" & Replace(cmdArgs(0), ".bin", ".err", , , CompareMethod.Text)
 
         'test file and folder exists checks
         If Not My.Computer.FileSystem.FileExists(binFileName) Then
