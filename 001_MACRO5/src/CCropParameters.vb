@@ -50,7 +50,7 @@ Option Explicit On
                 rs.MoveLast()
             Next
         End If
-        rs.MoveFirst()
+        If Not rs.EOF Then rs.MoveFirst()
         ' Recounted after the deletes so the loop knows when to switch from overwriting to AddNew.
         rsnumber = NumberOfRecords(rs)
         For rscrop = 1 To mvarCrops.Count
@@ -74,7 +74,7 @@ Option Explicit On
         rscrop.Open("SELECT * FROM Crop WHERE R_ID=" & m_MySimulation.RunID, m_MySimulation.Connection, 2, 3)
         ' Remove all old elements from the collection
         For i = 1 To mvarCrops.Count
-            mvarCrops.Remove((i))
+            mvarCrops.Remove(1)
         Next i
         ' now fetch crop records from database, creating new elements in the collection
         While Not rscrop.EOF

@@ -104,10 +104,10 @@ Option Explicit On
         rsrun.Open("SELECT * FROM [General] WHERE R_ID=" & m_MySimulation.RunID, m_MySimulation.Connection, 2, 3)
         NLayer = rsrun.Fields("Nlayer").Value
         NHorizon = rsrun.Fields("NHorizon").Value
-        Profilnamn = rsrun.Fields("Profilnamn").Value
-        Location = rsrun.Fields("Location").Value
-        Landusage = rsrun.Fields("Landusage").Value
-        Classify = rsrun.Fields("Classify").Value
+        Profilnamn = rsrun.Fields("Profilnamn").Value & ""
+        Location = rsrun.Fields("Location").Value & ""
+        Landusage = rsrun.Fields("Landusage").Value & ""
+        Classify = rsrun.Fields("Classify").Value & ""
         rsrun.Close()
     End Sub
 End Class

@@ -1716,9 +1716,9 @@ Partial Public Class CMACROSimulation : Implements ICloneable
             rs1.Open("select * from OutputLayers where [Output()ID]=" & rs.Fields("Output()ID").Value, cn, adOpenDynamic, adLockOptimistic)
             DeleteRecordset(rs1)
             rs1.Close()
+            rs.Delete(AffectEnum.adAffectCurrent)
             rs.MoveNext()
         End While
-        DeleteRecordset(rs)
         rs.Close()
 
         rs.Open("select * from [Site()]" & SQLAddendum, cn, adOpenDynamic, adLockOptimistic)

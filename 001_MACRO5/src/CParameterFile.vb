@@ -877,7 +877,7 @@
                 ' Irrigations(j) assumes the new year starts with no irrigations, so the jth Add
                 ' lands at index j.
                 For j = 1 To nirrigations
-                    .IrrigationYears(.IrrigationYears.Count).Irrigations.Add()
+                    .IrrigationYears(.IrrigationYears.Count).Irrigations.Add(IrrYear:=y)
                     .IrrigationYears(.IrrigationYears.Count).Irrigations(j).Irrigno = str(i, 1)
                     i += 1
                     .IrrigationYears(.IrrigationYears.Count).Irrigations(j).Irrday = str(i, 1)

@@ -74,7 +74,7 @@ Option Explicit On
                 rs.MoveLast()
             Next j
         End If
-        rs.MoveFirst()
+        If Not rs.EOF Then rs.MoveFirst()
         ' Recounted after deletions so the loop knows where overwriting stops and appending
         ' starts.
         numrec = NumberOfRecords(rs)

@@ -105,7 +105,7 @@ Option Explicit On
             Next
         End If
         NumberOfRecordsTotal = NumberOfRecords(Prorec)
-        Prorec.MoveFirst()
+        If Not Prorec.EOF Then Prorec.MoveFirst()
         'UPGRADE_WARNING: Couldn't resolve default property of object m_Horizons.Count. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
         For j = 1 To m_Horizons.Count
             If SaveAs Or j > NumberOfRecordsTotal Then
@@ -138,10 +138,10 @@ Option Explicit On
                 Prorec.MoveLast()
             Next
         End If
-        Prorec.MoveFirst()
+        If Not Prorec.EOF Then Prorec.MoveFirst()
         'Set the recordset
         NumberOfRecordsTotal = NumberOfRecords(Prorec)
-        Prorec.MoveFirst()
+        If Not Prorec.EOF Then Prorec.MoveFirst()
         ' One row per computation layer, with Layer_no running from 1.
         For j = 0 To UBound(m_ZThick)
             If SaveAs Or j > NumberOfRecordsTotal - 1 Then
@@ -178,6 +178,7 @@ Option Explicit On
             'UPGRADE_WARNING: Couldn't resolve default property of object m_Horizons.Remove(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             m_Horizons.Remove(1)
         Next i
+        m_TotalLayers = 0
 
         While Not Prorec.EOF
             value(0) = Prorec.Fields("Clay").Value

@@ -311,14 +311,15 @@
 
         rs.Open("SELECT * FROM Run_ID where R_ID=" & m_MySimulation.RunID, m_MySimulation.Connection, _
                 ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
-        ' Only period_file10 is checked for null. A null in any other text column here fails the
-        ' conversion to String.
+        ' The name, description and rainfall period are saved as null when left Nothing (a parameter
+        ' file sets none of them), so & "" reads a null as "". A null in any other text column
+        ' except period_file10 fails the conversion to String.
         m_ProjectID = rs.Fields("id_no").Value
-        m_RunName = rs.Fields("Run_name").Value
+        m_RunName = rs.Fields("Run_name").Value & ""
         m_ModifiedDate = rs.Fields("Modified_date").Value
-        m_RunDesc = rs.Fields("Run_description").Value
+        m_RunDesc = rs.Fields("Run_description").Value & ""
         m_RainfallFile = rs.Fields("Rainfall_file").Value
-        m_RainfallPeriod = rs.Fields("Period_file1").Value
+        m_RainfallPeriod = rs.Fields("Period_file1").Value & ""
         m_MetFile = rs.Fields("Met_file").Value
         m_MetPeriod = rs.Fields("Period_file8").Value
         If Not IsDBNull(rs.Fields("period_file10").Value) Then

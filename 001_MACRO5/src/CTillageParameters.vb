@@ -158,10 +158,10 @@ Public Class CTillageParameters
     End Sub
 
     ''' <summary>
-    ''' SaveAs is ByRef: if the run has no event rows it is set True, and the caller sees that
-    ''' change.
+    ''' If the run has no event rows SaveAs is set True here; it is ByVal, so the caller's SaveAs,
+    ''' which SaveOutput takes next, is left as it was.
     ''' </summary>
-    Public Sub SaveTillage(ByRef SaveAs As Boolean)
+    Public Sub SaveTillage(ByVal SaveAs As Boolean)
         Dim I As Short
         Dim J As Short
         Dim Records As ADODB.Recordset = New ADODB.Recordset
@@ -207,12 +207,9 @@ Public Class CTillageParameters
             End If
         Next I
         Records.Close()
-        If SaveAs Then
-            Records.Open("select * from [Site]", m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
-        Else
-            Records.Open("select * from [Site] where R_ID=" + CStr(m_MySimulation.RunID), m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic) ' Find first record for this run
-            Records.MoveFirst()
-        End If
+        ' SaveSite has already written this run's Site row, on both paths.
+        Records.Open("select * from [Site] where R_ID=" + CStr(m_MySimulation.RunID), m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic) ' Find first record for this run
+        Records.MoveFirst()
 
         With Records
             .Fields("macptill").Value = MacpCh
@@ -228,6 +225,9 @@ Public Class CTillageParameters
             .Fields("xmporseal").Value = mvarXmporSeal
             .Fields("znseal").Value = mvarZnSeal
             .Fields("gammaseal").Value = mvarGammaSeal
+            .Fields("gammatill").Value = mvarGammaTill
+            .Update()
+            .Close()
         End With
     End Sub
 

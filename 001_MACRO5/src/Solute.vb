@@ -572,7 +572,7 @@ L0:
 			Next i
 		End If
 		
-		rs.MoveFirst()
+		If Not rs.EOF Then rs.MoveFirst()
 		' The count is taken again after the deletions, so existing rows are overwritten in order
 		' and only the extra horizons get new rows.
 		NoRecords = NumberOfRecords(rs)

@@ -97,6 +97,7 @@ Namespace ADODB
         ''' behaviour of a dynamic cursor with optimistic locking, so those two are not used.
         ''' </summary>
         Public Sub Open(ByVal Source As String, Optional ByVal ActiveConnection As Object = Nothing, Optional ByVal CursorType As CursorTypeEnum = CursorTypeEnum.adOpenDynamic, Optional ByVal LockType As LockTypeEnum = LockTypeEnum.adLockOptimistic, Optional ByVal Options As Integer = -1)
+            If m_rows IsNot Nothing Then Throw New InvalidOperationException("Operation is not allowed when the object is open.")
             If ActiveConnection IsNot Nothing Then m_cn = CType(ActiveConnection, Connection)
             m_table = Regex.Match(Source, "\bfrom\s+(\[[^\]]+\]|[\w-]+)", RegexOptions.IgnoreCase).Groups(1).Value
             m_rows = New List(Of Object())
@@ -139,7 +140,12 @@ Namespace ADODB
             Return m_rows(m_pos)
         End Function
 
+        ''' <summary>
+        ''' As in ADO, MoveFirst and MoveLast on an empty recordset (BOF and EOF both True), and
+        ''' MoveNext at EOF, raise an error.
+        ''' </summary>
         Public Sub MoveFirst()
+            If EOF AndAlso Not m_rows.Exists(Function(r) r IsNot Nothing) Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
             Update()
             m_pos = 0
             SkipDeleted()
@@ -147,11 +153,13 @@ Namespace ADODB
 
         Public Sub MoveNext()
             Update()
-            If Not EOF Then m_pos += 1
+            If EOF Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
+            m_pos += 1
             SkipDeleted()
         End Sub
 
         Public Sub MoveLast()
+            If EOF AndAlso Not m_rows.Exists(Function(r) r IsNot Nothing) Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
             Update()
             m_pos = m_rows.FindLastIndex(Function(r) r IsNot Nothing)
             If m_pos < 0 Then m_pos = m_rows.Count
