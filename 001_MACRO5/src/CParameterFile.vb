@@ -740,7 +740,7 @@
 #Region "load TYPE"
     ''' <summary>
     ''' Starts on the CRUSTSTA row and leaves i on the last row consumed. Entries are appended to
-    ''' TillageData without clearing it, so index n matches the nth group of five rows only when
+    ''' TillageData without clearing it, so index n matches the nth row of each field only when
     ''' TillageData starts empty.
     ''' </summary>
     Friend Sub LoadTillageParameters(ByVal str As String(,), ByRef i As Integer)

@@ -1,4 +1,4 @@
-' Stand-in for the MACRO 5.2 simulation model executable (Macro52Model.exe) that EXEPARFILE
+' Stand-in for the simulation model executable (Macro52Model.exe) that EXEPARFILE
 ' starts. It does no physics: it reads indump.tmp from the working directory and writes what
 ' EXEPARFILE and CONV use: MACROnnn.bin (one record per output step, each selected output's
 ' column holds its own index), run_time.txt (fraction done) and macro.sta. Errors go to
