@@ -136,7 +136,7 @@ Namespace ADODB
         End Property
 
         Friend Function CurrentRow() As Object()
-            If EOF OrElse m_rows(m_pos) Is Nothing Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
+            If EOF OrElse m_rows(m_pos) Is Nothing Then Throw NoCurrentRecord()
             Return m_rows(m_pos)
         End Function
 
@@ -145,7 +145,7 @@ Namespace ADODB
         ''' MoveNext at EOF, raise an error.
         ''' </summary>
         Public Sub MoveFirst()
-            If EOF AndAlso Not m_rows.Exists(Function(r) r IsNot Nothing) Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
+            If EOF AndAlso Not m_rows.Exists(Function(r) r IsNot Nothing) Then Throw NoCurrentRecord()
             Update()
             m_pos = 0
             SkipDeleted()
@@ -153,17 +153,21 @@ Namespace ADODB
 
         Public Sub MoveNext()
             Update()
-            If EOF Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
+            If EOF Then Throw NoCurrentRecord()
             m_pos += 1
             SkipDeleted()
         End Sub
 
         Public Sub MoveLast()
-            If EOF AndAlso Not m_rows.Exists(Function(r) r IsNot Nothing) Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
+            If EOF AndAlso Not m_rows.Exists(Function(r) r IsNot Nothing) Then Throw NoCurrentRecord()
             Update()
             m_pos = m_rows.FindLastIndex(Function(r) r IsNot Nothing)
             If m_pos < 0 Then m_pos = m_rows.Count
         End Sub
+
+        Private Shared Function NoCurrentRecord() As Exception
+            Return New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")
+        End Function
 
         Private Sub SkipDeleted()
             While Not EOF AndAlso m_rows(m_pos) Is Nothing

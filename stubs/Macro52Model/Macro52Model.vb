@@ -24,56 +24,29 @@ Module Macro52Model
         Return 1
     End Function
 
+    ''' <summary>
+    ''' Any input it cannot parse throws, and Main logs the reason.
+    ''' </summary>
     Private Function Run() As Integer
         If Not File.Exists("indump.tmp") Then Return Fail("indump.tmp not found in " & CurDir())
         ' Split on LF and drop the CR, so CRLF and LF files read alike.
         Dim lines() As String = File.ReadAllText("indump.tmp").Replace(vbCr, "").Split(CChar(vbLf))
-        If lines.Length < 7 OrElse lines(1).Trim() <> "MACRO" Then Return Fail("indump.tmp does not start with the MACRO header")
-        Dim runID As Integer
-        If Not Integer.TryParse(lines(5).Trim(), runID) OrElse runID < 0 Then Return Fail("no run id on line 6 of indump.tmp")
-
-        Dim startT, endT, interval As Long
-        Dim haveTimes As Boolean = False
-        Dim cols As New List(Of Single)
-        Dim heads() As String = {" 19            ", " 20            ", " 21            ", " 22            "}
-        Dim groups(3) As List(Of Single)
-        Dim i As Integer = 0
-        While i < lines.Length
-            Dim line As String = lines(i)
-            If line = "25    0" AndAlso i + 1 < lines.Length Then
-                Dim v() As String = Fields(lines(i + 1))
-                If v.Length < 3 OrElse Not Long.TryParse(v(0), startT) OrElse Not Long.TryParse(v(1), endT) _
-                    OrElse Not Long.TryParse(v(2), interval) Then Return Fail("bad dates line after 25    0: " & lines(i + 1))
-                haveTimes = True
-                i += 1
-            Else
-                For g As Integer = 0 To 3
-                    If line.StartsWith(heads(g), StringComparison.Ordinal) Then
-                        Dim n As Integer
-                        If Not Integer.TryParse(line.Substring(heads(g).Length).Trim(), n) OrElse n < 0 Then Return Fail("bad output count: " & line)
-                        groups(g) = New List(Of Single)
-                        ' Indexes follow the header, up to 8 per line.
-                        While groups(g).Count < n
-                            i += 1
-                            If i >= lines.Length Then Return Fail("indump.tmp ends inside output list " & heads(g).Trim())
-                            For Each s As String In Fields(lines(i))
-                                Dim k As Integer
-                                If Not Integer.TryParse(s, k) Then Return Fail("bad output index: " & lines(i))
-                                groups(g).Add(k)
-                            Next
-                        End While
-                        Exit For
-                    End If
-                Next
-            End If
-            i += 1
-        End While
-
-        If Not haveTimes Then Return Fail("no start, end and interval (record 25) in indump.tmp")
+        Dim runID As Integer = Integer.Parse(lines(5).Trim())
+        Dim v() As String = Fields(lines(Array.IndexOf(lines, "25    0") + 1))
+        Dim startT As Long = Long.Parse(v(0)), endT As Long = Long.Parse(v(1)), interval As Long = Long.Parse(v(2))
         If interval <= 0 OrElse endT < startT Then Return Fail("bad period: " & startT & " " & endT & " " & interval)
-        For g As Integer = 0 To 3
-            If groups(g) Is Nothing Then Return Fail("output list " & heads(g).Trim() & " missing in indump.tmp")
-            cols.AddRange(groups(g))
+
+        ' The selected outputs of X, T, G and D: a header with the count, then up to 8 indexes a line.
+        Dim cols As New List(Of Single)
+        For Each head As String In {" 19            ", " 20            ", " 21            ", " 22            "}
+            Dim i As Integer = Array.FindIndex(lines, Function(l) l.StartsWith(head, StringComparison.Ordinal))
+            Dim last As Integer = cols.Count + Integer.Parse(lines(i).Substring(head.Length).Trim())
+            While cols.Count < last
+                i += 1
+                For Each s As String In Fields(lines(i))
+                    cols.Add(Integer.Parse(s))
+                Next
+            End While
         Next
         If cols.Count = 0 Then Return Fail("no outputs selected in indump.tmp")
 
