@@ -36,7 +36,7 @@ Option Explicit On
             rs.Open("select * from [Crop]", m_MySimulation.Connection, 2, 3)
         Else
             rs.Open("SELECT * FROM Crop WHERE R_ID=" & m_MySimulation.RunID, m_MySimulation.Connection, 2, 3)
-            rs.MoveFirst()
+            If Not rs.EOF Then rs.MoveFirst()
         End If
         rsnumber = NumberOfRecords(rs)
         ' delete any excess records from database
@@ -79,10 +79,18 @@ Option Explicit On
         ' now fetch crop records from database, creating new elements in the collection
         While Not rscrop.EOF
             ' A row whose values cannot be added is skipped and reading continues with the next
-            ' row. Only first-crop columns are passed.
+            ' row. The second-crop dates are read only when Ncrop is 2, as Save writes them.
             On Error GoTo handlereaderror
-            mvarCrops.Add((rscrop.Fields("Year").Value), (rscrop.Fields("Ncrop").Value), (rscrop.Fields("cropname").Value), (rscrop.Fields("Rootinit").Value), (rscrop.Fields("Rootmax").Value), (rscrop.Fields("Rootdep").Value), (rscrop.Fields("Cform").Value), (rscrop.Fields("Rpin").Value), (rscrop.Fields("Fawc").Value), (rscrop.Fields("Critair").Value), (rscrop.Fields("Beta").Value), (rscrop.Fields("Cancap").Value), (rscrop.Fields("Zalp").Value), (rscrop.Fields("Idstart").Value), (rscrop.Fields("Idmax").Value), (rscrop.Fields("Iharv").Value), (rscrop.Fields("Zhmin").Value), (rscrop.Fields("Laic").Value), (rscrop.Fields("Laimin").Value), (rscrop.Fields("Laimax").Value), (rscrop.Fields("Zdatemin").Value), (rscrop.Fields("Dform").Value), (rscrop.Fields("Laihar").Value), (rscrop.Fields("Hmax").Value), (rscrop.Fields("Rsmin").Value), (rscrop.Fields("Atten").Value), (rscrop.Fields("Hcrop").Value), (rscrop.Fields("Rsurf").Value), (rscrop.Fields("Waten").Value), (rscrop.Fields("Ri50").Value), (rscrop.Fields("Vpd50").Value), ("")) 'AddCrop
+            MyCrop = mvarCrops.Add((rscrop.Fields("Year").Value), (rscrop.Fields("Ncrop").Value), (rscrop.Fields("cropname").Value), (rscrop.Fields("Rootinit").Value), (rscrop.Fields("Rootmax").Value), (rscrop.Fields("Rootdep").Value), (rscrop.Fields("Cform").Value), (rscrop.Fields("Rpin").Value), (rscrop.Fields("Fawc").Value), (rscrop.Fields("Critair").Value), (rscrop.Fields("Beta").Value), (rscrop.Fields("Cancap").Value), (rscrop.Fields("Zalp").Value), (rscrop.Fields("Idstart").Value), (rscrop.Fields("Idmax").Value), (rscrop.Fields("Iharv").Value), (rscrop.Fields("Zhmin").Value), (rscrop.Fields("Laic").Value), (rscrop.Fields("Laimin").Value), (rscrop.Fields("Laimax").Value), (rscrop.Fields("Zdatemin").Value), (rscrop.Fields("Dform").Value), (rscrop.Fields("Laihar").Value), (rscrop.Fields("Hmax").Value), (rscrop.Fields("Rsmin").Value), (rscrop.Fields("Atten").Value), (rscrop.Fields("Hcrop").Value), (rscrop.Fields("Rsurf").Value), (rscrop.Fields("Waten").Value), (rscrop.Fields("Ri50").Value), (rscrop.Fields("Vpd50").Value), ("")) 'AddCrop
+            If MyCrop.Ncrop = 2 Then
+                MyCrop.Idstart2 = rscrop.Fields("Idstart2").Value
+                MyCrop.Idmax2 = rscrop.Fields("Idmax2").Value
+                MyCrop.Iharv2 = rscrop.Fields("Iharv2").Value
+                MyCrop.Zdatemin2 = rscrop.Fields("Zdatemin2").Value
+            End If
 handlereaderror:
+            ' Clears a handled error, so the handler catches the error of a later row too.
+            On Error GoTo -1
             rscrop.MoveNext()
         End While
         rscrop.Close()

@@ -163,7 +163,7 @@ Option Compare Binary
 
         rs.Close()
         rs.Open("SELECT * FROM [IB Conditions()] WHERE R_ID=" & CInt(m_MySimulation.RunID), m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
-        rs.MoveFirst()
+        If Not rs.EOF Then rs.MoveFirst()
         nRec = MiscFunctions.NumberOfRecords(rs)
 
         ' Earlier array contents are discarded. With upper bound nRec, layers fill indices
@@ -179,6 +179,7 @@ Option Compare Binary
             mvarTempIni(i) = CSng(rs.Fields("tempini").Value)
             rs.MoveNext()
         Next i
+        rs.Close()
 
 
     End Sub
@@ -235,6 +236,7 @@ Option Compare Binary
             ' Each layer row is committed on its own.
             rs.Update()
         Next i
+        rs.Close()
 
 
     End Sub

@@ -125,9 +125,8 @@ Option Compare Binary
         rs.Fields("IRRYEARS").Value = mvarIrryears
         ' IRRSAME is written as 0 whatever Irrsame holds.
         rs.Fields("IRRSAME").Value = 0
-        ' NIRR is the event count of the first year, so IrrigationYears must hold at least one
-        ' year.
-        rs.Fields("NIRR").Value = mvarIrrigations.Item(1).Irrigations.Count()
+        ' NIRR is the event count of the first year, 0 without years.
+        rs.Fields("NIRR").Value = If(mvarIrrigations.Count() > 0, mvarIrrigations.Item(1).Irrigations.Count(), 0)
 
         rs.Update()
         rs.Close()

@@ -336,7 +336,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
         ' idate encodes the date as day + 31 * (month + 12 * year), and 1582-10-15 gives exactly
         ' 588829. Only later dates get the century leap-year correction below.
         If idate > 588829 Then
-            J = CInt(0.01 * IA)
+            J = CInt(Int(0.01 * IA))
             K2 = CInt(K2 + 2 - J + Int(0.25 * J))
         End If
         ' K2 becomes a day count from Julian day 1721424. Multiplied by 1440 it stays in Integer
@@ -1625,6 +1625,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
         rs.Fields.Item("Modified_date").Value = Today
         rs.Fields.Item("Run_description").Value = m_Description
         rs.Update()
+        rs.Close()
 
         ' RunID is assigned before the child saves run, so during them this object reports the new
         ' ID.

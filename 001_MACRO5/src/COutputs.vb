@@ -188,7 +188,8 @@ Public Class COutputs
             ' becomes 'O''X'.
             RecOutput.Open("SELECT * FROM [Output] WHERE R_ID=" & CStr(m_MySimulation.RunID) & " AND Var='" & Replace(mvarSingleOutput.Item(I).OutputName, "'", "''") & "'", _
                            m_MySimulation.Connection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, -1)
-            RecOutput.MoveFirst()
+            ' A name with no row for this run keeps the defaults from above.
+            If Not RecOutput.EOF Then RecOutput.MoveFirst()
             Do While Not RecOutput.EOF
                 ' For run 1, Enabled is always forced True whatever is stored. Later runs take the
                 ' stored value.
@@ -215,7 +216,7 @@ Public Class COutputs
             ' Each output starts with an empty layer list. If several rows match the name, all
             ' their layers land in this one list, and the parent flags come from the last row.
             mvarLayeredOutput.Item(I).OutputLayers = New collOutputLayers
-            RecOutput.MoveFirst()
+            If Not RecOutput.EOF Then RecOutput.MoveFirst()
 
             Do While Not RecOutput.EOF
                 'first the layers

@@ -6,7 +6,7 @@ Friend Class CParameter
 
     Public Sub New(ByVal name As String, ByVal val As Single)
         m_Name = name
-        m_Value = val
+        Value = val
     End Sub
 
     Public Property Name() As String
@@ -19,15 +19,14 @@ Friend Class CParameter
     End Property
 
     ''' <summary>
-    ''' Value is held as text and converted on every get and set, so CSng and CStr follow the
-    ''' current culture.
+    ''' Value is held as text and converted on every get and set, in the invariant culture.
     ''' </summary>
     Public Property Value() As Single
         Get
-            Value = CSng(m_Value)
+            Value = Single.Parse(m_Value, Globalization.CultureInfo.InvariantCulture)
         End Get
         Set(ByVal value As Single)
-            m_Value = CStr(value)
+            m_Value = value.ToString("R", Globalization.CultureInfo.InvariantCulture)
         End Set
     End Property
 

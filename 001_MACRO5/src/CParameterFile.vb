@@ -641,9 +641,8 @@
 
         ' Column 0 tags are never checked on reading. Every value is found by its row position
         ' alone, so each Write method and its matching Load method must keep exactly the same rows
-        ' in the same order. The text is decoded as ASCII, so any non-ASCII character in a stored
-        ' path or run id comes back as '?'.
-        data = Split(My.Computer.FileSystem.ReadAllText(filename, System.Text.Encoding.ASCII), vbCrLf)
+        ' in the same order. The text is decoded as UTF-8, the encoding the sections are written in.
+        data = Split(My.Computer.FileSystem.ReadAllText(filename, System.Text.Encoding.UTF8), vbCrLf)
 
         ' Split leaves an empty last row after the final line break. A file with fewer rows than
         ' the section layout needs throws IndexOutOfRangeException at the first missing row.
@@ -671,6 +670,8 @@
         LoadProperties(str, i)
         i = i + 3
         LoadOptions(str, i)
+        ' Recalculated with the crust switch of this file, which LoadProperties could not know.
+        m_MySim.Properties.CalculateLayerThickness(m_MySim.Options.sw_crust)
         i = i + 3
         LoadSoluteParameters(str, i)
         i = i + 3
@@ -739,9 +740,8 @@
 
 #Region "load TYPE"
     ''' <summary>
-    ''' Starts on the CRUSTSTA row and leaves i on the last row consumed. Entries are appended to
-    ''' TillageData without clearing it, so index n matches the nth row of each field only when
-    ''' TillageData starts empty.
+    ''' Starts on the CRUSTSTA row and leaves i on the last row consumed. TillageData is replaced
+    ''' by the file's entries.
     ''' </summary>
     Friend Sub LoadTillageParameters(ByVal str As String(,), ByRef i As Integer)
         Dim n As Integer
@@ -777,6 +777,7 @@
             ' CInt throws InvalidCastException if the NTILL field is not numeric.
             ' The writer groups the rows by field (tag, entry number, value), so each field is read
             ' for every entry in turn, from column 2.
+            .TillageData = New collTillage
             For n = 1 To CInt(.NTill)
                 .TillageData.Add()
             Next n
@@ -852,8 +853,8 @@
     End Sub
 
     ''' <summary>
-    ''' Years are appended without clearing existing IrrigationYears. Each year is addressed through
-    ''' Count, which is the one just added.
+    ''' IrrigationYears is replaced by the file's years. Each year is addressed through Count,
+    ''' which is the one just added.
     ''' </summary>
     Friend Sub LoadIrrigationParameters(ByVal str As String(,), ByRef i As Integer)
         Dim nyears As Integer
@@ -868,6 +869,7 @@
             nyears = str(i, 1)
             i += 1
             .Irryears = nyears
+            .IrrigationYears = New collIrrigationYears
             For y = 1 To .Irryears
                 ' Skips the IRRYEAR row, which carries only the year number.
                 i += 1
@@ -1281,9 +1283,8 @@
             ' ReadParameterFile.
             .TotalLayers = m_MySim.GeneralParameters.NLayer
 
-            ' LoadOptions runs after this section in ReadParameterFile. The sw_crust passed here
-            ' is therefore the value the simulation held before this read, not the one in the
-            ' file.
+            ' LoadOptions runs after this section in ReadParameterFile, which calculates the
+            ' thicknesses again with the file's sw_crust.
             .CalculateLayerThickness(m_MySim.Options.sw_crust)
 
         End With

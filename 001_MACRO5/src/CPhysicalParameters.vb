@@ -60,7 +60,7 @@ Option Explicit On
             rs.Open("select * from [Physical parameters]", m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         Else
             rs.Open("select * from [Physical parameters] where R_ID=" & m_MySimulation.RunID, m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
-            rs.MoveFirst()
+            If Not rs.EOF Then rs.MoveFirst()
         End If
         numrec = NumberOfRecords(rs)
         ' Surplus rows are removed from the end so the remaining rows line up with layers
@@ -126,7 +126,7 @@ Option Explicit On
             rs.MoveNext()
         End While
         rs.MoveFirst()
-        rsProperty.MoveFirst()
+        If Not rsProperty.EOF Then rsProperty.MoveFirst()
         ' Resizes and clears every array, so values set before loading are lost.
         RedimArrays(i)
         i = 0
@@ -153,8 +153,10 @@ Option Explicit On
             ' Stone has no column and always starts at 0 after a load.
             m_Stone(i) = 0
             rs.MoveNext()
-            rsProperty.MoveNext()
+            If Not rsProperty.EOF Then rsProperty.MoveNext()
         End While
+        rs.Close()
+        rsProperty.Close()
     End Sub
 
     ''' <summary>

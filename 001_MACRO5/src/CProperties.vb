@@ -347,7 +347,7 @@ Option Explicit On
             For NN = j To .NumberOfHorizons
                 ' N is the array offset of this horizon's first layer minus one, so index j+N is
                 ' horizon-local layer j.
-                N = N + .Horizons.Item(NN - 1).NLayer - 1
+                N = N + If(NN > 1, .Horizons.Item(NN - 1).NLayer, 0) - 1
                 NLND = 0
                 ' Thickness is counted in hundredths and handed out one unit per layer,
                 ' round-robin, until all are placed. Example: 5 units over 3 layers gives 2, 2, 1,
@@ -366,9 +366,9 @@ Option Explicit On
                         m_ZThick(1) = 10
                         m_ZThick(2) = 10
                         ' The three fixed layers count as 30 units only on the first pass, because
-                        ' each pass sets them back to 10.
+                        ' each pass sets them back to 10. The rest go to the layers after them.
                         If NLND = 0 Then NLND = 30
-                        For j = 3 To .Horizons.Item(NN).NLayer - 1
+                        For j = 4 To .Horizons.Item(NN).NLayer
                             m_ZThick(j - 1) = m_ZThick(j - 1) + 1
                             NLND = NLND + 1
                             If NLND = NLNL Then Exit For

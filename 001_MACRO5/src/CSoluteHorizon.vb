@@ -33,7 +33,7 @@
         rs.Fields("Degmal").Value = m_Degmal
         rs.Fields("Degmis").Value = m_Degmis
         rs.Fields("Degmas").Value = m_Degmas
-        rs.Fields("Alpha").Value = m_Freund
+        rs.Fields("Freund").Value = m_Freund
         rs.Update()
     End Sub
 

@@ -171,7 +171,7 @@ Public Class CTillageParameters
             Records.Open("select * from [Site()]", m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         Else
             Records.Open("select * from [Site()] where R_ID=" + CStr(m_MySimulation.RunID), m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic) ' Find first record for this run
-            Records.MoveFirst()
+            If Not Records.EOF Then Records.MoveFirst()
         End If
 
         ' Trailing rows beyond NTill are deleted, counting against NTill, not TillageData.Count.

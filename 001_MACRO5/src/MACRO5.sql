@@ -50,7 +50,7 @@ CREATE TABLE [Solute] (R_ID INTEGER, [Pesticide name] TEXT, Diff REAL, Dv REAL, 
   frac_eq REAL, Fracmac REAL, Candeg REAL, Fext REAL, Zkdpc REAL, Expb REAL, Tresp REAL,
   Tref REAL, FConvert REAL);
 CREATE TABLE [Solute()] (R_ID INTEGER, Layer_no INTEGER, Fmobile REAL, Aexc REAL, Psexc REAL,
-  Alpha REAL, Zkd REAL, Degmil REAL, Degmal REAL, Degmis REAL, Degmas REAL);
+  Alpha REAL, Freund REAL, Zkd REAL, Degmil REAL, Degmal REAL, Degmis REAL, Degmas REAL);
 CREATE TABLE [Chapar] (R_ID INTEGER);
 CREATE TABLE [Output] (R_ID INTEGER, Var TEXT, [Group] TEXT, Selected INTEGER, Enabled INTEGER);
 CREATE TABLE [Output()] ([Output()ID] INTEGER PRIMARY KEY AUTOINCREMENT, R_ID INTEGER, Var TEXT,

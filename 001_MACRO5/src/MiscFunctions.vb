@@ -65,7 +65,7 @@ Module MiscFunctions
         ' Dates after 15 Oct 1582, packed as day + 31*(month + 12*year), get the Gregorian century
         ' correction; earlier dates stay on the Julian calendar.
         If tmp > ((15 + (31 * (10 + 12 * 1582)))) Then
-            yr_century = 0.01 * newYR
+            yr_century = Int(0.01 * newYR)
             julDate = julDate + 2 - yr_century + Int(0.25 * yr_century)
         End If
 

@@ -488,7 +488,7 @@ L0:
 		
 		Do While Not rs.EOF
 			With m_SoluteHorizons
-				.Add(rs.Fields("Fmobile").Value, rs.Fields("Aexc").Value, rs.Fields("Psexc").Value, rs.Fields("Alpha").Value, rs.Fields("Alpha").Value, rs.Fields("Zkd").Value, rs.Fields("Degmil").Value, rs.Fields("Degmal").Value, rs.Fields("Degmis").Value, rs.Fields("Degmas").Value, "")
+				.Add(rs.Fields("Fmobile").Value, rs.Fields("Aexc").Value, rs.Fields("Psexc").Value, rs.Fields("Alpha").Value, rs.Fields("Freund").Value, rs.Fields("Zkd").Value, rs.Fields("Degmil").Value, rs.Fields("Degmal").Value, rs.Fields("Degmis").Value, rs.Fields("Degmas").Value, "")
 			End With
 			
 			rs.MoveNext()

@@ -10,15 +10,15 @@ Module Module1
         Dim startJulian As Long = -99
         Dim endJulian As Long = -99
 
-        ' The name keeps its case, which a case-sensitive file system needs; Replace ignores case,
-        ' so ".BIN" names still map to .csv and .err.
+        ' The name keeps its case, which a case-sensitive file system needs; the .csv and .err
+        ' names take the place of its extension, whatever it is, so neither is the input file.
         Dim UnableToProcess As String = ""
 
         ' Paths are built from the executable's folder, not the current directory.
         binFileName = My.Application.Info.DirectoryPath & "\" & cmdArgs(0)
 
-        Dim csvFileName As String = My.Application.Info.DirectoryPath & "\" & Replace(cmdArgs(0), ".bin", ".csv", , , CompareMethod.Text)
-        Dim errFileName As String = My.Application.Info.DirectoryPath & "\" & Replace(cmdArgs(0), ".bin", ".err", , , CompareMethod.Text)
+        Dim csvFileName As String = My.Application.Info.DirectoryPath & "\" & IO.Path.ChangeExtension(cmdArgs(0), ".csv")
+        Dim errFileName As String = My.Application.Info.DirectoryPath & "\" & IO.Path.ChangeExtension(cmdArgs(0), ".err")
 
         'test file and folder exists checks
         If Not My.Computer.FileSystem.FileExists(binFileName) Then
@@ -105,8 +105,8 @@ Module Module1
             End If
 
         Catch ex As Exception
-            ' This overwrites rather than appends, so earlier messages from this run are lost.
-            My.Computer.FileSystem.WriteAllText(errFileName, Now() & " CONV.EXE An error occured: " & ex.Message & vbNewLine, False)
+            ' Appended, as every other message of this run.
+            My.Computer.FileSystem.WriteAllText(errFileName, Now() & " CONV.EXE An error occured: " & ex.Message & vbNewLine, True)
             returnCode = -1
         End Try
         Return returnCode
@@ -200,7 +200,7 @@ Module Module1
         jdm = dd + 31 * (mm + 12 * yyyy)
         ' For 2007-03-27, jdm = 27 + 31 * (3 + 12 * 2007) = 746724, so the correction applies.
         If (jdm > 588829) Then
-            A = 0.01 * y
+            A = Int(0.01 * y)
             jd = jd + 2 - A + Int(0.25 * A)
         End If
         jd = jd - 1721424

@@ -17,13 +17,14 @@ Module MainExecuteMACROParameterFile
     Public progress As Integer = 0
 
     ''' <summary>
-    ''' Returns -1 when arguments, files, parameters, the input file or driving data fail. Every
-    ''' other path reaches End Function and returns 0.
+    ''' Returns -1 when arguments, files, parameters, the input file, driving data or the start of
+    ''' the model fail. Every other path reaches End Function and returns 0.
     ''' </summary>
     Function Main(ByVal cmdArgs() As String) As Integer
 
         Dim path As String = My.Application.Info.DirectoryPath
-        Dim errFileName As String = ""
+        ' Without a parameter file the errors go to EXEPARFILE.err.
+        Dim errFileName As String = My.Application.Info.DirectoryPath & "\EXEPARFILE.err"
         Dim b_wait As Boolean = True
         Dim bRunSim As Boolean = True
         Dim tickTime As New System.Timers.Timer
@@ -87,6 +88,8 @@ Module MainExecuteMACROParameterFile
                             Console.WriteLine(errmsg)
                             Return -1
                         End If
+                        ' Written again, so the model reads the driving data paths found above.
+                        m_sim.WriteIndump(path & "\indump.tmp")
 
                         Console.WriteLine("Running simulation..." & vbCrLf)
 
@@ -106,6 +109,7 @@ Module MainExecuteMACROParameterFile
                     Catch ex As Exception
                         Console.WriteLine(errmsg)
                         .WriteAllText(errFileName, Now() & " EXEPARFILE.exe Failed to start the simulation: " & ex.Message & vbCrLf, True)
+                        Return -1
                     End Try
 
                     '++Delete .FOR and macro.log file

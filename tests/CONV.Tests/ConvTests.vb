@@ -51,6 +51,14 @@ Public Class ConvTests
         Assert.Equal("Date,1,2,3|2000-01-01 00:00,0.1,0.2,0.3|2000-01-01 01:00,1.1,1.2,1.3|" &
                      "2000-01-01 02:00,2.1,2.2,2.3|2000-01-01 03:00,3.1,3.2,3.3", Out("conv_all", ".csv"))
         Assert.Null(Out("conv_all", ".err"))
+
+        ' Another extension: the input stays and the names of the outputs replace it.
+        Prepare("conv_dat")
+        File.Delete(Path.Combine(ExeDir, "conv_dat.dat"))
+        File.Move(Path.Combine(ExeDir, "conv_dat.bin"), Path.Combine(ExeDir, "conv_dat.dat"))
+        Assert.Equal(1, Conv("conv_dat.dat"))
+        Assert.True(File.Exists(Path.Combine(ExeDir, "conv_dat.dat")))
+        Assert.Equal(Out("conv_all", ".csv"), Out("conv_dat", ".csv"))
     End Sub
 
     <Fact>

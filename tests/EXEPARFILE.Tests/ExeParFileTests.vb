@@ -41,8 +41,11 @@ Public Class ExeParFileTests
     <Fact>
     Public Sub FullRunThenConv()
         Prepare(False, "indump.tmp", "MACRO007.bin", "macro.sta", "sim.err", "MACRO007.csv")
+        ' The rainfall file named in another folder is taken from beside the exe.
+        File.WriteAllText(P("sim.par"), File.ReadAllText(P("sim.par")).Replace("RAINFALLFILE" & vbTab & "rain.bin", "RAINFALLFILE" & vbTab & "elsewhere/rain.bin"))
         Assert.Equal(0, Run("EXEPARFILE.exe", "sim.par"))
         Assert.Equal({"1    0", "MACRO"}, File.ReadLines(P("indump.tmp")).Take(2).ToArray())
+        Assert.Contains(ExeDir.TrimEnd("/"c) & "\rain.bin", File.ReadAllLines(P("indump.tmp")))
         Assert.False(File.Exists(P("macro.sta")))
         Assert.False(File.Exists(P("sim.err")))
         ' Selected: THETA layers 1 and 3 (X 1, 3), RAIN (X 1201), TPRECIP (T 5), TEMP layer 2 (G 2);
@@ -76,6 +79,11 @@ Public Class ExeParFileTests
         Assert.Equal(255, Run("EXEPARFILE.exe", "missing.par"))
         Assert.EndsWith("EXEPARFILE.exe: Parameter file missing.", File.ReadAllText(P("missing.err")).TrimEnd())
         Assert.False(File.Exists(P("indump.tmp")))
+
+        ' Without any argument the message goes to EXEPARFILE.err.
+        File.Delete(P("EXEPARFILE.err"))
+        Assert.Equal(255, Run("EXEPARFILE.exe", ""))
+        Assert.EndsWith("EXEPARFILE.exe: Arguments missing", File.ReadAllText(P("EXEPARFILE.err")).TrimEnd())
     End Sub
 
     <Fact>
@@ -84,5 +92,18 @@ Public Class ExeParFileTests
         Assert.Equal(255, Run("EXEPARFILE.exe", "sim.par"))
         Assert.EndsWith("EXEPARFILE.exe Rainfall file not found: rain.bin", File.ReadAllText(P("sim.err")).TrimEnd())
         Assert.False(File.Exists(P("MACRO007.bin")))
+    End Sub
+
+    <Fact>
+    Public Sub ModelThatCannotStartFails()
+        Prepare(False, "sim.err", "MACRO007.bin")
+        File.Copy(P("Macro52Model.exe"), P("Macro52Model.bak"), True)
+        Try
+            File.WriteAllText(P("Macro52Model.exe"), "not a program")
+            Assert.Equal(255, Run("EXEPARFILE.exe", "sim.par"))
+            Assert.Contains("Failed to start the simulation", File.ReadAllText(P("sim.err")))
+        Finally
+            File.Copy(P("Macro52Model.bak"), P("Macro52Model.exe"), True)
+        End Try
     End Sub
 End Class

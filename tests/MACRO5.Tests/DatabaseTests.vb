@@ -57,6 +57,10 @@ Public Class DatabaseTests
     <Fact>
     Public Sub SavedAsNewRunLoadsBackWithTheSameValues()
         Dim sim As CMACROSimulation = Sample()
+        With sim.CropParameters.Crops(2)
+            .Ncrop = 2 : .Idstart2 = 250 : .Idmax2 = 270 : .Iharv2 = 290 : .Zdatemin2 = 280
+        End With
+        sim.SoluteParameters.SoluteHorizons(1).alpha = 0.2
         Dim id As Short = sim.Save(m_cn, 1, True)
         Assert.Equal(id, sim.RunID)
         Dim back As CMACROSimulation = LoadRun(id)
@@ -67,6 +71,32 @@ Public Class DatabaseTests
         Assert.Equal(1.1F, back.TillageParameters.GammaTill)
         Assert.Equal(14, back.Outputs.GetOutput("TEMP").OutputLayers(2).OutputID)
         Assert.Equal(1, back.Options.sw_tiledrain)
+        Assert.Equal({0.2F, 0.9F}, {back.SoluteParameters.SoluteHorizons(1).alpha, back.SoluteParameters.SoluteHorizons(1).Freund})
+    End Sub
+
+    <Fact>
+    Public Sub RunsMissingRowsOfAPartSaveOverAndLoad()
+        Sample().Save(m_cn, 1, True)
+        Dim sim As CMACROSimulation = Sample()
+        Dim id As Short = sim.Save(m_cn, 1, True)
+        ' Saved over without crop, tillage and physical rows, and without irrigation years.
+        For Each t As String In {"Crop", "Site()", "Physical parameters"}
+            Query("DELETE FROM [" & t & "] WHERE R_ID=@id", id)
+        Next
+        sim.Irrigation.IrrigationYears = New collIrrigationYears
+        sim.Irrigation.Irryears = 0
+        sim.Save(m_cn, 1, False)
+        Assert.Equal({2L, 2L, 2L}, {Rows("Crop", id), Rows("Site()", id), Rows("Physical parameters", id)})
+
+        ' Loaded without layer rows of the initial conditions, without the second horizon, without
+        ' rows of two outputs that run 1 lists, and with two unreadable crop rows.
+        For Each sql As String In {"DELETE FROM [IB conditions()] WHERE R_ID=@id", "DELETE FROM Properties WHERE R_ID=@id AND horiz_no=2",
+                                   "DELETE FROM [soil profile] WHERE R_ID=@id AND Layer_no>15", "DELETE FROM [Output] WHERE R_ID=@id AND Var='RAIN'",
+                                   "DELETE FROM [Output()] WHERE R_ID=@id AND Var='THETA'", "UPDATE Crop SET Rootmax=NULL WHERE R_ID=@id"}
+            Query(sql, id)
+        Next
+        Dim back As CMACROSimulation = LoadRun(id)
+        Assert.Equal({0, 1}, {back.Irrigation.IrrigationYears.Count, back.Properties.Horizons.Count})
     End Sub
 
     <Fact>

@@ -38,6 +38,15 @@ Public Class ParameterFileTests
         Assert.Equal(20, theta.OutputLayers.Count)
         Assert.Equal({0, -1, 0, -1}, {theta.OutputLayers(2).Selected, theta.OutputLayers(3).Selected, back.Outputs.GetOutput("TSS").Selected, back.Outputs.GetOutput("RAIN").Selected})
         Assert.Equal(0.4F, back.IBConditions.ThetaIni(20))
+
+        ' A path with a non-ASCII letter, in a file an editor saved without byte order mark, read
+        ' into a simulation that already holds the years and tillage events.
+        back.Setup.RainfallFile = "C:\Användare\rain.bin"
+        back.SaveToParameterFile(copy)
+        File.WriteAllText(copy, File.ReadAllText(copy))
+        back.LoadFromParameterFile(copy)
+        Assert.Equal("C:\Användare\rain.bin", back.Setup.RainfallFile)
+        Assert.Equal({2, 2}, {back.Irrigation.IrrigationYears.Count, back.TillageParameters.TillageData.Count})
     End Sub
 
     ''' <summary>
@@ -128,6 +137,18 @@ Public Class ParameterFileTests
         Dim z = Enumerable.Range(0, p.TotalLayers).Select(Function(i) Math.Round(p(i), 4)).ToArray()
         Assert.Equal({0.3, 0.4, 0.6, 0.7, 2.55, 2.54, 14}, {z(0), z(1), z(2), z(3), z(4), z(14), z(19)})
         Assert.Equal(100, z.Sum(), 3)
+
+        ' A file read into a simulation with a crusted surface uses the file's switch (0).
+        Dim sim As New CMACROSimulation(Nothing)
+        sim.Options.sw_crust = 1
+        sim.LoadFromParameterFile(Path.Combine(Folder, "sample.par"))
+        Assert.Equal(0.3, sim.Properties(0), 4)
+
+        ' Crusted surface: three top layers of 0.1, the rest of the first horizon round-robin.
+        p.CalculateLayerThickness(1)
+        z = Enumerable.Range(0, p.TotalLayers).Select(Function(i) Math.Round(p(i), 4)).ToArray()
+        Assert.Equal({0.1, 0.1, 0.1, 2.48, 2.47, 14}, {z(0), z(1), z(2), z(3), z(14), z(19)})
+        Assert.Equal(100, z.Sum(), 3)
     End Sub
 
     <Theory>
@@ -149,6 +170,7 @@ Public Class ParameterFileTests
         Dim sim As New CMACROSimulation(Nothing)
         Assert.Equal(1051374240, sim.JulianDate("2000-01-01 00:00"))
         Assert.Equal(1051374240 + 60 * 1440 + 750, sim.JulianDate("2000-03-01 12:30"))
+        Assert.Equal(1051374240 + CInt(DateDiff(DateInterval.Minute, #1/1/2000#, #6/1/2070#)), sim.JulianDate("2070-06-01 00:00"))
     End Sub
 
     <Fact>
