@@ -14,6 +14,12 @@ Module Module1
         ' names take the place of its extension, whatever it is, so neither is the input file.
         Dim UnableToProcess As String = ""
 
+        ' Without arguments the message goes to CONV.err.
+        If cmdArgs.Length = 0 Then
+            My.Computer.FileSystem.WriteAllText(My.Application.Info.DirectoryPath & "\CONV.err", Now() & " CONV.EXE Arguments missing." & vbNewLine, True)
+            Return -1
+        End If
+
         ' Paths are built from the executable's folder, not the current directory.
         binFileName = My.Application.Info.DirectoryPath & "\" & cmdArgs(0)
 

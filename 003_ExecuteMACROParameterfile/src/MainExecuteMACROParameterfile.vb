@@ -37,9 +37,9 @@ Module MainExecuteMACROParameterFile
 
             If cmdArgs.Length > 0 Then
 
-                ' Every "par" in the argument is replaced, so "sim.par" logs to "sim.err" in the
-                ' application directory.
-                errFileName = My.Application.Info.DirectoryPath & "\" & Replace(cmdArgs(0), "par", "err")
+                ' The extension is replaced, so "sim.par" logs to "sim.err" in the application
+                ' directory, and no name logs into the parameter file itself.
+                errFileName = My.Application.Info.DirectoryPath & "\" & IO.Path.ChangeExtension(cmdArgs(0), ".err")
                 Dim errmsg As String = "An error occured. Please check " & errFileName & " for information." & vbCrLf
 
                 '++Check for required files

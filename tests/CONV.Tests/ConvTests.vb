@@ -92,5 +92,9 @@ Public Class ConvTests
         Assert.Equal(255, Conv("conv_missing.bin"))
         Assert.Contains("File not found", Out("conv_missing", ".err"))
         Assert.Null(Out("conv_missing", ".csv"))
+
+        File.Delete(Path.Combine(ExeDir, "CONV.err"))
+        Assert.Equal(255, Conv())
+        Assert.Contains("Arguments missing", Out("CONV", ".err"))
     End Sub
 End Class

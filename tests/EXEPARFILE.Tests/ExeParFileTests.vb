@@ -66,8 +66,12 @@ Public Class ExeParFileTests
 
     <Fact>
     Public Sub RunOptionOnlyWritesInput()
-        Prepare(False, "indump.tmp", "MACRO007.bin", "run_time.txt")
-        Assert.Equal(0, Run("EXEPARFILE.exe", "sim.par /R"))
+        Prepare(False, "indump.tmp", "MACRO007.bin", "run_time.txt", "sim.err")
+        ' A parameter file named .txt, and an unknown option logged to sim.err, not into it.
+        File.Copy(P("sim.par"), P("sim.txt"), True)
+        Assert.Equal(0, Run("EXEPARFILE.exe", "sim.txt /R /X"))
+        Assert.Equal(File.ReadAllText(P("sim.par")), File.ReadAllText(P("sim.txt")))
+        Assert.EndsWith("Unknown argument: /X", File.ReadAllText(P("sim.err")).TrimEnd())
         Assert.True(File.Exists(P("indump.tmp")))
         Assert.False(File.Exists(P("MACRO007.bin")))
         Assert.False(File.Exists(P("run_time.txt")))
