@@ -90,7 +90,7 @@ Option Explicit On
             Prorec.Open("select * from [Properties]", MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         Else
             Prorec.Open("select * from [Properties] where R_ID=" & MySimulation.RunID, MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
-            Prorec.MoveFirst()
+            If Not Prorec.EOF Then Prorec.MoveFirst()
         End If
         NumberOfRecordsTotal = NumberOfRecords(Prorec)
         'UPGRADE_WARNING: Couldn't resolve default property of object m_Horizons.Count. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
@@ -124,7 +124,7 @@ Option Explicit On
             Prorec.Open("select * from [soil profile]", , , )
         Else
             Prorec.Open("select * from [soil profile] where R_id=" & MySimulation.RunID, MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
-            Prorec.MoveFirst()
+            If Not Prorec.EOF Then Prorec.MoveFirst()
         End If
         NumberOfRecordsTotal = NumberOfRecords(Prorec)
 

@@ -556,7 +556,7 @@ L0:
 			rs.Open("select * from [Solute()] where R_ID=" & _
                     CStr(m_MySimulation.RunID), m_MySimulation.Connection, _
                     CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
-			rs.MoveFirst()
+			If Not rs.EOF Then rs.MoveFirst()
 		End If
 		
 		Dim nr, i, NoRecords As Short

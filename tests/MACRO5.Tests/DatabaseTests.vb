@@ -79,14 +79,14 @@ Public Class DatabaseTests
         Sample().Save(m_cn, 1, True)
         Dim sim As CMACROSimulation = Sample()
         Dim id As Short = sim.Save(m_cn, 1, True)
-        ' Saved over without crop, tillage and physical rows, and without irrigation years.
-        For Each t As String In {"Crop", "Site()", "Physical parameters"}
+        ' Saved over without the rows of the lists and layers, and without irrigation years.
+        For Each t As String In {"Crop", "Site()", "Physical parameters", "Properties", "soil profile", "Solute()"}
             Query("DELETE FROM [" & t & "] WHERE R_ID=@id", id)
         Next
         sim.Irrigation.IrrigationYears = New collIrrigationYears
         sim.Irrigation.Irryears = 0
         sim.Save(m_cn, 1, False)
-        Assert.Equal({2L, 2L, 2L}, {Rows("Crop", id), Rows("Site()", id), Rows("Physical parameters", id)})
+        Assert.Equal({2L, 2L, 2L, 2L, 20L, 2L}, {Rows("Crop", id), Rows("Site()", id), Rows("Physical parameters", id), Rows("Properties", id), Rows("soil profile", id), Rows("Solute()", id)})
 
         ' Loaded without layer rows of the initial conditions, without the second horizon, without
         ' rows of two outputs that run 1 lists, and with two unreadable crop rows.
