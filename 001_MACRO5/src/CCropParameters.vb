@@ -31,11 +31,9 @@ Option Explicit On
         Dim i As Short
         Dim iend As Short
         If SaveAs = True Then
-            ' 2 and 3 are the ADO dynamic cursor and optimistic lock, which allow rows to be
-            ' added, changed and deleted.
-            rs.Open("select * from [Crop]", m_MySimulation.Connection, 2, 3)
+            rs.Open("select * from [Crop]", m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         Else
-            rs.Open("SELECT * FROM Crop WHERE R_ID=" & m_MySimulation.RunID, m_MySimulation.Connection, 2, 3)
+            rs.Open("SELECT * FROM Crop WHERE R_ID=" & m_MySimulation.RunID, m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
             If Not rs.EOF Then rs.MoveFirst()
         End If
         rsnumber = NumberOfRecords(rs)
@@ -71,7 +69,7 @@ Option Explicit On
         Dim i As Short
         Dim MyCrop As CCrop
         rscrop = New ADODB.Recordset
-        rscrop.Open("SELECT * FROM Crop WHERE R_ID=" & m_MySimulation.RunID, m_MySimulation.Connection, 2, 3)
+        rscrop.Open("SELECT * FROM Crop WHERE R_ID=" & m_MySimulation.RunID, m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         ' Remove all old elements from the collection
         For i = 1 To mvarCrops.Count
             mvarCrops.Remove(1)

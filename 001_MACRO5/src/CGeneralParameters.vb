@@ -77,12 +77,11 @@ Option Explicit On
     Public Sub SaveGeneral(ByRef SaveAs As Boolean)
         Dim rsrun As New ADODB.Recordset
         If SaveAs Then
-            ' Opening the whole table is only needed to append. 2 and 3 are the ADO dynamic cursor
-            ' and optimistic lock.
-            rsrun.Open("SELECT * FROM [General]", m_MySimulation.Connection, 2, 3)
+            ' Opening the whole table is only needed to append.
+            rsrun.Open("SELECT * FROM [General]", m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
             rsrun.AddNew()
         Else
-            rsrun.Open("SELECT * FROM [General] WHERE R_ID=" & m_MySimulation.RunID, m_MySimulation.Connection, 2, 3)
+            rsrun.Open("SELECT * FROM [General] WHERE R_ID=" & m_MySimulation.RunID, m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         End If
 
         rsrun.Fields("R_ID").Value = m_MySimulation.RunID
@@ -101,7 +100,7 @@ Option Explicit On
     ''' </summary>
     Public Sub LoadGeneral()
         Dim rsrun As New ADODB.Recordset
-        rsrun.Open("SELECT * FROM [General] WHERE R_ID=" & m_MySimulation.RunID, m_MySimulation.Connection, 2, 3)
+        rsrun.Open("SELECT * FROM [General] WHERE R_ID=" & m_MySimulation.RunID, m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         NLayer = rsrun.Fields("Nlayer").Value
         NHorizon = rsrun.Fields("NHorizon").Value
         Profilnamn = rsrun.Fields("Profilnamn").Value & ""
