@@ -299,7 +299,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
     ''' 2451545, so the result is (2451545 - 1721424) * 1440 = 1051374240.
     ''' </summary>
     Function JulianDate(ByVal dtm As String) As Integer
-        Dim I, J, K2, IG, IA, IM, id, year, min, sec As Integer
+        Dim J, K2, IG, IA, IM, id, year, min, sec As Integer
         Dim jd As Integer = 0
         Dim idate As Integer
 
@@ -356,7 +356,6 @@ Partial Public Class CMACROSimulation : Implements ICloneable
     ''' because its StartIndex anchors every parameter index.
     ''' </summary>
     Private Sub CreateIrrigationChaparEntries(ByRef entries As CChaparEntries)
-        Dim irrDay As Short
         Dim d As Date
 
         Dim YearIndex As Short
@@ -727,7 +726,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
     ''' renaming one means changing its count.
     ''' </summary>
     Protected Function WriteStuffAtTheEnd() As String
-        Dim TEMPKKK, TEMP3, TEMP4, KKKK As Integer
+        Dim TEMPKKK, TEMP3, TEMP4 As Integer
         Dim strEnd As String = ""
         strEnd = strEnd & "24   1" & vbCrLf
         strEnd = strEnd & vbCrLf
@@ -783,8 +782,6 @@ Partial Public Class CMACROSimulation : Implements ICloneable
         ' Both arrays hold 36 elements; only 0 to 34 are filled here.
         Dim values(35) As Short
         Dim names(35) As String
-        Dim i As Short
-        Dim swtchs As COptions
 
         strSwitch = New String("")
 
@@ -1285,18 +1282,14 @@ Partial Public Class CMACROSimulation : Implements ICloneable
         ' and 5 layers, the starts are 1, 2 and 7, then 17.
         Dim values() As Short
         Dim strIndex As String
-        Dim i As Integer
-        Dim totalitems As Integer
         Dim readvalues() As String
         Dim pointer As Short
         Dim groupitems As Short
-        Dim dihor As Integer
 
         ' TextFieldParser reads the resource through this copy in the program directory. The copy
         ' is deleted afterwards, but stays if parsing throws.
         My.Computer.FileSystem.WriteAllText(My.Application.Info.DirectoryPath + "\tmp.txt", My.Resources.IndumpResources.strParameterInfo, False, System.Text.Encoding.ASCII)
         Const myDelimiter As String = vbTab
-        strIndex = New String("")
         ' values has room for 135 rows plus the end position; more rows run past the array.
         ReDim values(135)
         Using MyReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(My.Application.Info.DirectoryPath + "\tmp.txt")
@@ -1306,7 +1299,6 @@ Partial Public Class CMACROSimulation : Implements ICloneable
             pointer = 1
             While Not MyReader.EndOfData
                 readvalues = MyReader.ReadFields()
-                totalitems = totalitems + 1
                 values(groupitems) = pointer
                 Select Case CDbl(readvalues(2))
                     Case 1 : pointer = pointer + 1
@@ -1422,17 +1414,12 @@ Partial Public Class CMACROSimulation : Implements ICloneable
     ''' </summary>
     Protected Overridable Function NumberOfParameters() As Short
         Dim values() As Short
-        Dim strIndex As String
-        Dim i As Integer
-        Dim totalitems As Integer
         Dim readvalues() As String
         Dim pointer As Short
         Dim groupitems As Short
-        Dim dihor As Integer
 
         My.Computer.FileSystem.WriteAllText(My.Application.Info.DirectoryPath + "\tmp.txt", My.Resources.IndumpResources.strParameterInfo, False, System.Text.Encoding.ASCII)
         Const myDelimiter As String = vbTab
-        strIndex = New String("")
         ReDim values(135)
         Using MyReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(My.Application.Info.DirectoryPath + "\tmp.txt")
             MyReader.SetDelimiters(myDelimiter)
@@ -1441,7 +1428,6 @@ Partial Public Class CMACROSimulation : Implements ICloneable
             pointer = 0
             While Not MyReader.EndOfData
                 readvalues = MyReader.ReadFields()
-                totalitems = totalitems + 1
                 values(groupitems) = pointer
                 Select Case CDbl(readvalues(2))
                     Case 1 : pointer = pointer + 1
@@ -1745,21 +1731,18 @@ Partial Public Class CMACROSimulation : Implements ICloneable
     End Sub
 
     ''' <summary>
-    ''' Deletes every row of the open recordset one at a time; trs and rs are the same object.
+    ''' Deletes every row of the open recordset one at a time.
     ''' </summary>
     Private Sub DeleteRecordset(ByRef rs As Recordset)
-        Dim trs As Recordset
-        trs = rs
         If NumberOfRecords(rs) <> 0 Then
             If Not rs.EOF Then
-                trs.MoveFirst()
+                rs.MoveFirst()
             End If
-            Do While Not trs.EOF
-                trs.Delete(AffectEnum.adAffectCurrent)
-                trs.MoveNext()
+            Do While Not rs.EOF
+                rs.Delete(AffectEnum.adAffectCurrent)
+                rs.MoveNext()
             Loop
         End If
-        trs = Nothing
     End Sub
 
     ''' <summary>

@@ -700,11 +700,9 @@
     ''' </summary>
     Friend Sub SetMiscParameters()
         ' sets parameters not stored in the parameterfile
-        Dim Sim As CMACROSimulation
         Dim i As Integer
 
-        Sim = m_MySim
-        With Sim
+        With m_MySim
             .SoluteParameters.Genkd = 5.0
             ' This single value is separate from the per-horizon Freund loaded from the FREUND
             ' rows.

@@ -77,7 +77,6 @@ Option Explicit On
     End Property
 
     Public Overridable Sub SaveProperties(ByRef SaveAs As Boolean)
-        Dim i As Short
         Dim j As Short
         Dim NumberOfRecordsTotal As Short
         Dim Prorec As ADODB.Recordset
@@ -272,13 +271,12 @@ Option Explicit On
 
     Public Overridable Sub CalculateLayerThickness(ByRef sw_crust As Short)
         Dim psd1 As Single
-        Dim psd2 As Single
         Dim i As Short
 
         Dim j As Short
-        Dim NN As Short, T1, T2 As Single, NLND, NLNL As Integer
+        Dim NN As Short, T1 As Single, NLND, NLNL As Integer
         Dim N As Short
-        Dim Ksum As Single, KNLND As Single, sumnn As Single, KNLNL As Single
+        Dim Ksum As Single, KNLND As Single, KNLNL As Single
         With Me
             ' The array is rebuilt with zeroes, which the unit counting below relies on when it
             ' adds to each entry.

@@ -32,7 +32,6 @@ Module MiscFunctions
         Dim yr_century As Int32
         Dim newMO As Int32
         Dim newYR As Int32
-        Dim sAdjust As Int32
         Dim tmp As Int32
 
 

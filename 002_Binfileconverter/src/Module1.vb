@@ -172,7 +172,6 @@ Module Module1
 
     Private Function JulianDate(ByVal dtm As String) As Long
         Dim yyyy, mm, dd, h, m As Integer
-        Dim s As Object = 0
         Dim y, M2 As Integer
         Dim A, jd, jdm As Integer
 
