@@ -9,7 +9,6 @@ Option Explicit On
     Private m_ProfileDepth As Single
 
     Public Sub New(ByVal simulation As CMACROSimulation)
-        'UPGRADE_WARNING: Couldn't resolve default property of object MySimulation. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
         m_MySimulation = simulation
     End Sub
 
@@ -36,7 +35,6 @@ Option Explicit On
 
     Public Overridable Property ProfileDepth() As Single
         Get
-            'UPGRADE_WARNING: Couldn't resolve default property of object m_Horizons.Item(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             Dim i As Integer
             Dim sum As Single
             ' The getter always sums the horizon thicknesses. A value assigned through the setter
@@ -67,11 +65,9 @@ Option Explicit On
 
     Public Property MySimulation() As CMACROSimulation
         Get
-            'UPGRADE_WARNING: Couldn't resolve default property of object MySimulation. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             MySimulation = m_MySimulation
         End Get
         Set(ByVal Value As CMACROSimulation)
-            'UPGRADE_WARNING: Couldn't resolve default property of object Value. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             m_MySimulation = Value
         End Set
     End Property
@@ -92,7 +88,6 @@ Option Explicit On
             If Not Prorec.EOF Then Prorec.MoveFirst()
         End If
         NumberOfRecordsTotal = NumberOfRecords(Prorec)
-        'UPGRADE_WARNING: Couldn't resolve default property of object m_Horizons.Count. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
         If NumberOfRecordsTotal > m_Horizons.Count And Not SaveAs Then
             'Delete extra records
             Prorec.MoveLast()
@@ -105,7 +100,6 @@ Option Explicit On
         End If
         NumberOfRecordsTotal = NumberOfRecords(Prorec)
         If Not Prorec.EOF Then Prorec.MoveFirst()
-        'UPGRADE_WARNING: Couldn't resolve default property of object m_Horizons.Count. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
         For j = 1 To m_Horizons.Count
             If SaveAs Or j > NumberOfRecordsTotal Then
                 Prorec.AddNew()
@@ -174,7 +168,6 @@ Option Explicit On
         Prorec.Open("SELECT * FROM [Properties] WHERE R_ID=" & MySimulation.RunID & " ORDER BY horiz_no", MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         j = m_Horizons.Count
         For i = 1 To j
-            'UPGRADE_WARNING: Couldn't resolve default property of object m_Horizons.Remove(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             m_Horizons.Remove(1)
         Next i
         m_TotalLayers = 0
@@ -195,7 +188,6 @@ Option Explicit On
             value(12) = Prorec.Fields("macro1").Value
             value(13) = Prorec.Fields("horiz_no").Value
 
-            'UPGRADE_WARNING: Couldn't resolve default property of object value(12). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             With m_Horizons
                 .Add(value(0), value(1), value(2), Char_Renamed(0), value(4), value(5), value(6), Char_Renamed(1), value(8), value(9), Char_Renamed(2), value(11), value(12))
             End With
@@ -263,7 +255,6 @@ Option Explicit On
     End Function
 
     Public Sub RedimensionZThick(ByVal i As Integer)
-        'UPGRADE_NOTE: Object m_ZThick may not be destroyed until it is garbage collected. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6E35BFF6-CD74-4B09-9689-3E1A43DF8969"'
         m_ZThick = Nothing
         ' ReDim(i) gives elements 0 to i, so callers pass the layer count minus one.
         ReDim m_ZThick(i)
