@@ -10,7 +10,7 @@ Option Compare Binary
     Private mvarNirr As Short
     Private mvarCritdef As Single
     Private mvarIrrsame As Boolean
-    Private mvarIrrigations As collIrrigationYears
+    Private mvarIrrigationYears As collIrrigationYears
     Private m_MySimulation As CMACROSimulation
     Private m_AppMethod As String
     Public Property ApplicationMethod() As String
@@ -22,15 +22,15 @@ Option Compare Binary
         End Set
     End Property
     Public Sub New(ByVal sim As CMACROSimulation)
-        mvarIrrigations = New collIrrigationYears
+        mvarIrrigationYears = New collIrrigationYears
         m_MySimulation = sim
     End Sub
     Public Property IrrigationYears() As collIrrigationYears
         Get
-            IrrigationYears = mvarIrrigations
+            IrrigationYears = mvarIrrigationYears
         End Get
         Set(ByVal Value As collIrrigationYears)
-            mvarIrrigations = Value
+            mvarIrrigationYears = Value
         End Set
     End Property
 
@@ -94,9 +94,9 @@ Option Compare Binary
     Public Overridable Sub SaveIrrigation()
         Dim rs As ADODB.Recordset
         Dim i As Short
-        Dim Ir As Short
-        Dim NIr As Short
-        Dim IIr As Short
+        Dim year As Short
+        Dim nyears As Short
+        Dim nirrigations As Short
         rs = New ADODB.Recordset
         ' If a header row exists for this run, delete the current one before a new header is
         ' added.
@@ -126,23 +126,24 @@ Option Compare Binary
         ' IRRSAME is written as 0 whatever Irrsame holds.
         rs.Fields("IRRSAME").Value = 0
         ' NIRR is the event count of the first year, 0 without years.
-        rs.Fields("NIRR").Value = If(mvarIrrigations.Count() > 0, mvarIrrigations.Item(1).Irrigations.Count(), 0)
+        rs.Fields("NIRR").Value = If(mvarIrrigationYears.Count() > 0, mvarIrrigationYears.Item(1).Irrigations.Count(), 0)
 
         rs.Update()
         rs.Close()
 
-        NIr = mvarIrrigations.Count()
+        nyears = mvarIrrigationYears.Count()
 
         rs.Open("SELECT * FROM [Irrigation()]", m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
-        ' Each event row takes its irryear from its own IrrYear, not from Ir. LoadIrrigation finds
-        ' events by IRRYEAR = 1..IRRYEARS, so the two must match for a round trip.
-        For Ir = 1 To NIr 'Save an Irrigation Year
-            IIr = mvarIrrigations.Item(Ir).Irrigations.Count()
-            For i = 1 To IIr 'Save each irrigation in each year
+        ' Each event row takes its irryear from its own IrrYear, not from the year's position.
+        ' LoadIrrigation finds events by IRRYEAR = 1..IRRYEARS, so the two must match for a round
+        ' trip.
+        For year = 1 To nyears 'Save an Irrigation Year
+            nirrigations = mvarIrrigationYears.Item(year).Irrigations.Count()
+            For i = 1 To nirrigations 'Save each irrigation in each year
                 rs.AddNew()
-                mvarIrrigations.Item(Ir).Irrigations(i).Save(rs, m_MySimulation.RunID)
+                mvarIrrigationYears.Item(year).Irrigations(i).Save(rs, m_MySimulation.RunID)
             Next i
-        Next Ir
+        Next year
         rs.Close()
 
 
@@ -150,8 +151,8 @@ Option Compare Binary
 
     Public Overridable Sub LoadIrrigation()
         Dim rs As ADODB.Recordset
-        Dim A As Short
-        Dim mvaririgation As CIrrigationYear
+        Dim year As Short
+        Dim irrigationYear As CIrrigationYear
         rs = New ADODB.Recordset
         ' A header row must exist for the run, because its fields are read without an EOF check.
         rs.Open("SELECT * FROM [Irrigation] where R_ID=" & CStr(m_MySimulation.RunID), m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
@@ -161,26 +162,26 @@ Option Compare Binary
         mvarIrrsame = rs.Fields("irrsame").Value
         mvarIrryears = rs.Fields("IRRYEARS").Value
         ' Any years held before loading are dropped.
-        mvarIrrigations = New collIrrigationYears
+        mvarIrrigationYears = New collIrrigationYears
         rs.Close()
 
         ' One year is created for each value 1..IRRYEARS. A year with no rows stays empty, and
         ' IRRYEARS = 0 loads no years.
-        For A = 1 To mvarIrryears
-            mvaririgation = mvarIrrigations.Add("")
-            mvaririgation.Irrigations = New collIrrigations
+        For year = 1 To mvarIrryears
+            irrigationYear = mvarIrrigationYears.Add("")
+            irrigationYear.Irrigations = New collIrrigations
             'Open the recordset via the sql statement
-            rs.Open("SELECT * FROM [Irrigation()] WHERE R_ID=" & CStr(m_MySimulation.RunID) & " AND IRRYEAR=" & CStr(A) & " ORDER BY Irrig_no", m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+            rs.Open("SELECT * FROM [Irrigation()] WHERE R_ID=" & CStr(m_MySimulation.RunID) & " AND IRRYEAR=" & CStr(year) & " ORDER BY Irrig_no", m_MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
             ' The query orders rows by Irrig_no, so events are added in event-number order.
             If Not rs.EOF Then
                 rs.MoveFirst()
             End If
             Do Until rs.EOF
-                mvaririgation.Irrigations.Add(rs.Fields("Irrig_no").Value, rs.Fields("IRRDAY").Value, rs.Fields("AMIR").Value, rs.Fields("IRRSTART").Value, rs.Fields("IRREND").Value, rs.Fields("ZFINT").Value, rs.Fields("CONCI").Value, rs.Fields("IRRYEAR").Value, "")
+                irrigationYear.Irrigations.Add(rs.Fields("Irrig_no").Value, rs.Fields("IRRDAY").Value, rs.Fields("AMIR").Value, rs.Fields("IRRSTART").Value, rs.Fields("IRREND").Value, rs.Fields("ZFINT").Value, rs.Fields("CONCI").Value, rs.Fields("IRRYEAR").Value, "")
                 rs.MoveNext()
             Loop 'Close recordsets
             rs.Close()
-        Next A
+        Next year
     End Sub
 
 End Class

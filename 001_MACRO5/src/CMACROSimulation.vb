@@ -299,7 +299,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
     ''' 2451545, so the result is (2451545 - 1721424) * 1440 = 1051374240.
     ''' </summary>
     Function JulianDate(ByVal dtm As String) As Integer
-        Dim J, K2, IG, IA, IM, id, year, min, sec As Integer
+        Dim J, K2, IG, IA, IM, id, year, hour, min As Integer
         Dim jd As Integer = 0
         Dim idate As Integer
 
@@ -313,9 +313,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
         year = CInt(Val(Mid(dtm, 1, 4)))
         IM = CInt(Val(Mid(dtm, 5, 2)))
         id = CInt(Val(Mid(dtm, 7, 2)))
-        ' Characters 9-10 are counted in units of 60 and characters 11-12 in units of 1 below, so
-        ' despite their names these act as hours and minutes.
-        sec = CInt(Val(Mid(dtm, 9, 2)))
+        hour = CInt(Val(Mid(dtm, 9, 2)))
         min = CInt(Val(Mid(dtm, 11, 2)))
 
         If year < 0 Then
@@ -343,7 +341,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
         ' range only up to about 1.49 million days, near the year 4080; past that the
         ' multiplication overflows.
         K2 = K2 - 1721424
-        K2 = K2 * 24 * 60 + sec * 60 + min
+        K2 = K2 * 24 * 60 + hour * 60 + min
         JulianDate = CInt(K2)
 
     End Function
@@ -591,7 +589,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
         Dim id, J As Short
         Dim PAR() As Single
         Dim strChapar As String = ""
-        Dim bigder As CChaparEntry
+        Dim cropEntry As CChaparEntry
         Dim ITEMCRP() As Short
         ' ITEMCRP holds 27 indexes and PAR 28 elements, of which WriteParameterArray writes the
         ' first 27, matching "101 27" and "102 27".
@@ -636,18 +634,18 @@ Partial Public Class CMACROSimulation : Implements ICloneable
                 dd = dd.AddDays(m_Harvestday + 1)
                 m_Harvestday = .Crops.Item(id).Iharv
             End With
-            bigder = New CChaparEntry
+            cropEntry = New CChaparEntry
 
-            bigder.JulianDate = JulianDate(dd.ToString("yyyy:MM:dd HH:mm"))
+            cropEntry.JulianDate = JulianDate(dd.ToString("yyyy:MM:dd HH:mm"))
             ' An entry dated before the start is placed at D + 1, two minutes after the start
             ' time.
-            If bigder.JulianDate < D Then bigder.JulianDate = D + 1
+            If cropEntry.JulianDate < D Then cropEntry.JulianDate = D + 1
 
             J = 0
             ICASHF = 0
 
             strChapar = strChapar & "23 1" & vbCrLf
-            strChapar = strChapar & "  " & bigder.JulianDate & vbCrLf
+            strChapar = strChapar & "  " & cropEntry.JulianDate & vbCrLf
 
             strChapar = strChapar & "101 27" & vbCrLf
 
@@ -711,8 +709,8 @@ Partial Public Class CMACROSimulation : Implements ICloneable
 
 
             strChapar = strChapar & WriteParameterArray(10, PAR, "0.0000E+00")
-            bigder.IndumpString = strChapar
-            entries.Add(bigder)
+            cropEntry.IndumpString = strChapar
+            entries.Add(cropEntry)
             strChapar = ""
             ' The next crop is dated from 1 January of the following year, so crops after the
             ' first fall one per calendar year.
@@ -726,7 +724,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
     ''' renaming one means changing its count.
     ''' </summary>
     Protected Function WriteStuffAtTheEnd() As String
-        Dim TEMPKKK, TEMP3, TEMP4 As Integer
+        Dim outputInterval, startMinutes, endMinutes As Integer
         Dim strEnd As String = ""
         strEnd = strEnd & "24   1" & vbCrLf
         strEnd = strEnd & vbCrLf
@@ -735,12 +733,12 @@ Partial Public Class CMACROSimulation : Implements ICloneable
         strEnd = strEnd & "25    0" & vbCrLf
         ' Start and end go through JulianDate, so they share its minute scale with the dated
         ' entries.
-        TEMP3 = JulianDate(m_Setup.StartDate.ToString("yyyy-MM-dd HH:mm"))
-        TEMP4 = JulianDate(m_Setup.EndDate.ToString("yyyy-MM-dd HH:mm"))
+        startMinutes = JulianDate(m_Setup.StartDate.ToString("yyyy-MM-dd HH:mm"))
+        endMinutes = JulianDate(m_Setup.EndDate.ToString("yyyy-MM-dd HH:mm"))
         ' Output interval in minutes is outintd days plus outintm minutes; for example, 1 day and
         ' 30 minutes give 1470.
-        TEMPKKK = m_Setup.outintm + m_Setup.Outintd * 1440
-        strEnd = strEnd & "  " & TEMP3 & Space(13 - Len(TEMP3)) & TEMP4 & Space(20 - Len(TEMP4)) & TEMPKKK & vbCrLf
+        outputInterval = m_Setup.outintm + m_Setup.Outintd * 1440
+        strEnd = strEnd & "  " & startMinutes & Space(13 - Len(startMinutes)) & endMinutes & Space(20 - Len(endMinutes)) & outputInterval & vbCrLf
         ' Str puts a leading space before a non-negative number, so this line reads "31" followed
         ' by two spaces and the length.
         strEnd = strEnd & "31 " & Str(Len(m_Setup.RainfallFile)) & vbCrLf
@@ -1403,8 +1401,8 @@ Partial Public Class CMACROSimulation : Implements ICloneable
     ''' Stores a value at the cursor start and moves the cursor on by one. The caller's array must
     ''' have room. Short and Integer values arrive converted to Single.
     ''' </summary>
-    Protected Sub AddValue(ByRef val_Renamed As Single, ByRef target() As Single, ByRef start As Short)
-        target(start) = val_Renamed
+    Protected Sub AddValue(ByRef value As Single, ByRef target() As Single, ByRef start As Short)
+        target(start) = value
         start = start + 1
     End Sub
 

@@ -43,7 +43,7 @@
         WriteOutputs(filename)
         WriteSeparator(filename)
         ' No separator follows the last section.
-        WriteBoundaryAndIntitialConditions(filename)
+        WriteBoundaryAndInitialConditions(filename)
 
     End Sub
     ''' <summary>
@@ -470,7 +470,7 @@
         My.Computer.FileSystem.WriteAllText(filename, tmp, True)
     End Sub
 
-    Friend Sub WriteBoundaryAndIntitialConditions(ByVal filename As String)
+    Friend Sub WriteBoundaryAndInitialConditions(ByVal filename As String)
         Dim n As Integer
         Dim layer As Integer
 

@@ -162,7 +162,7 @@ Option Explicit On
     Public Overridable Sub LoadProperties()
         Dim i As Short, j As Short
         Dim value(14) As Single, Prorec As ADODB.Recordset
-        Dim Char_Renamed(5) As String
+        Dim text(5) As String
         Prorec = New ADODB.Recordset
         'properties of layers
         Prorec.Open("SELECT * FROM [Properties] WHERE R_ID=" & MySimulation.RunID & " ORDER BY horiz_no", MySimulation.Connection, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
@@ -176,20 +176,20 @@ Option Explicit On
             value(0) = Prorec.Fields("Clay").Value
             value(1) = Prorec.Fields("silt").Value
             value(2) = Prorec.Fields("sand").Value
-            Char_Renamed(0) = Prorec.Fields("Designat").Value
+            text(0) = Prorec.Fields("Designat").Value
             value(4) = Prorec.Fields("NLayer").Value
             value(5) = Prorec.Fields("thick").Value
             value(6) = Prorec.Fields("thick").Value
-            Char_Renamed(1) = Prorec.Fields("structur").Value
+            text(1) = Prorec.Fields("structur").Value
             value(8) = Prorec.Fields("bulk").Value
             value(9) = Prorec.Fields("orgc").Value
-            Char_Renamed(2) = Prorec.Fields("texture").Value
+            text(2) = Prorec.Fields("texture").Value
             value(11) = Prorec.Fields("ph").Value
             value(12) = Prorec.Fields("macro1").Value
             value(13) = Prorec.Fields("horiz_no").Value
 
             With m_Horizons
-                .Add(value(0), value(1), value(2), Char_Renamed(0), value(4), value(5), value(6), Char_Renamed(1), value(8), value(9), Char_Renamed(2), value(11), value(12))
+                .Add(value(0), value(1), value(2), text(0), value(4), value(5), value(6), text(1), value(8), value(9), text(2), value(11), value(12))
             End With
             ' Each horizon's NLayer is added to m_TotalLayers, which sizes the thickness array
             ' below.

@@ -293,20 +293,20 @@
         EndDate = rs.Fields("enddat").Value
         Outintd = rs.Fields("outintd").Value
         outintm = rs.Fields("outintm").Value
-        Dim Holder As String
+        Dim padding As String
 
         ' Pads RunID to three digits, so 7 gives MACRO007.bin, 42 gives MACRO042.bin and 123 gives
         ' MACRO123.bin. Values of 1000 and above get no padding.
         If m_MySimulation.RunID < 10 Then
-            Holder = "00"
+            padding = "00"
         ElseIf m_MySimulation.RunID < 100 Then
-            Holder = "0"
+            padding = "0"
         Else
-            Holder = ""
+            padding = ""
         End If
         ' The name is derived from RunID, so the OutputFileName column that SaveSetup writes is
         ' never read back.
-        MACROOutputFile = "MACRO" & Holder & m_MySimulation.RunID & ".bin"
+        MACROOutputFile = "MACRO" & padding & m_MySimulation.RunID & ".bin"
         rs.Close()
 
         rs.Open("SELECT * FROM Run_ID where R_ID=" & m_MySimulation.RunID, m_MySimulation.Connection, _

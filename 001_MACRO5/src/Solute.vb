@@ -460,16 +460,16 @@ Imports ADODB
 		FracEq = rs.Fields("frac_eq").Value
 		SorpRate = rs.Fields("sorp_rate").Value
 		
-		' If reading the "Pesticide name" column raises an error, execution jumps to L0 and the
-		' current Name is kept.
-		On Error GoTo L0
+		' If reading the "Pesticide name" column raises an error, execution jumps to AfterName and
+		' the current Name is kept.
+		On Error GoTo AfterName
 		If Not VB.IsDBNull(rs.Fields("Pesticide name").Value) Then
 			Name = rs.Fields("Pesticide name").Value
 		Else
 			' A null name is replaced by this default so Name is never set from a DBNull value.
 			Name = "cyhalothrin"
 		End If
-L0: 
+AfterName: 
 		' Freund is not read from the database. Every load resets it to 1, whatever was set
 		' before.
 		Freund = 1
@@ -605,9 +605,8 @@ End Class
 	''' The caller must position rs or call AddNew first, because this method fills the current row
 	''' and commits it with Update.
 	''' </summary>
-	Public Sub Save(ByRef rs As ADODB.Recordset, ByRef i As Short)
-		' R_ID is set from the caller's i, not from a simulation RunID.
-		rs.Fields("R_ID").Value = i
+	Public Sub Save(ByRef rs As ADODB.Recordset, ByRef id As Short)
+		rs.Fields("R_ID").Value = id
 		rs.Fields("till_day").Value = mvarTillDay
 		rs.Fields("till_int").Value = mvarTillInt
 		rs.Fields("till_lay").Value = mvarTillLay

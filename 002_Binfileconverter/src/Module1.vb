@@ -122,19 +122,19 @@ Module Module1
     ''' Invalid entries are logged and dropped; if none is valid, the result is Nothing.
     ''' </summary>
     Private Function CheckColumns(ByVal filename As String, ByVal cols() As String, ByVal errfilename As String) As String()
-        Dim val1, val2, nc As Integer
+        Dim numRecords, recordLength, fileNumber As Integer
         Dim ret() As String
         Dim i As Object
         Dim j As Integer = 0
         Dim c As Integer
 
-        nc = FreeFile()
+        fileNumber = FreeFile()
         Try
-            FileOpen(nc, filename, OpenMode.Binary)
-            FileGet(nc, val1, 1)
-            FileGet(nc, val2, -1)
-            ' For example, a second header value of 24 gives (24 / 4) - 1 = 5 columns.
-            Dim numcols = CInt((val2 / 4) - 1)
+            FileOpen(fileNumber, filename, OpenMode.Binary)
+            FileGet(fileNumber, numRecords, 1)
+            FileGet(fileNumber, recordLength, -1)
+            ' For example, a record length of 24 gives (24 / 4) - 1 = 5 columns.
+            Dim numcols = CInt((recordLength / 4) - 1)
 
             For Each i In cols
                 If IsNumeric(i) Then

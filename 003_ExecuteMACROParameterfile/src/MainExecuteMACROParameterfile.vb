@@ -59,9 +59,9 @@ Module MainExecuteMACROParameterFile
                 End If
 
                 '++Open macro parameters
-                Dim m_sim As New CMACROSimulation(CType(Nothing, Connection))
+                Dim sim As New CMACROSimulation(CType(Nothing, Connection))
                 Console.WriteLine("Reading parameter file..." & vbCrLf)
-                If Not LoadFromParameterFile(m_sim, cmdArgs(0), errFileName) Then
+                If Not LoadFromParameterFile(sim, cmdArgs(0), errFileName) Then
                     Console.WriteLine(errmsg)
                     Return -1
                 End If
@@ -70,7 +70,7 @@ Module MainExecuteMACROParameterFile
                 Try
                     Console.WriteLine("Writing MACRO input file..." & vbCrLf)
                     ' Written even when "/R" is given.
-                    m_sim.WriteIndump(path & "\indump.tmp")
+                    sim.WriteIndump(path & "\indump.tmp")
                 Catch ex As Exception
                     Console.WriteLine(errmsg)
                     .WriteAllText(errFileName, Now() & " EXEPARFILE.exe Failed to write MACRO input file: " & ex.Message & vbCrLf, True)
@@ -84,12 +84,12 @@ Module MainExecuteMACROParameterFile
                         Console.WriteLine("Checking driving data..." & vbCrLf)
 
                         '++check if driving data exist, and change path in parameter file
-                        If Not CheckForDrivingData(m_sim, errFileName) Then
+                        If Not CheckForDrivingData(sim, errFileName) Then
                             Console.WriteLine(errmsg)
                             Return -1
                         End If
                         ' Written again, so the model reads the driving data paths found above.
-                        m_sim.WriteIndump(path & "\indump.tmp")
+                        sim.WriteIndump(path & "\indump.tmp")
 
                         Console.WriteLine("Running simulation..." & vbCrLf)
 
@@ -117,8 +117,8 @@ Module MainExecuteMACROParameterFile
                         ' The output file and macro_log.txt are removed only when both exist, and
                         ' the log only after the output file.
                         If My.Computer.FileSystem.FileExists(My.Application.Info.DirectoryPath & "\macro_log.txt") Then
-                            If My.Computer.FileSystem.FileExists(m_sim.Setup.MACROOutputFile) Then
-                                My.Computer.FileSystem.DeleteFile(m_sim.Setup.MACROOutputFile)
+                            If My.Computer.FileSystem.FileExists(sim.Setup.MACROOutputFile) Then
+                                My.Computer.FileSystem.DeleteFile(sim.Setup.MACROOutputFile)
                                 My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath & "\macro_log.txt")
                             End If
                         End If
@@ -171,9 +171,9 @@ Module MainExecuteMACROParameterFile
         End Try
     End Sub
 
-    Private Function LoadFromParameterFile(ByRef m_sim As CMACROSimulation, ByVal cmdarg As String, ByVal errfilename As String) As Boolean
+    Private Function LoadFromParameterFile(ByRef sim As CMACROSimulation, ByVal cmdarg As String, ByVal errfilename As String) As Boolean
         Try
-            m_sim.LoadFromParameterFile(cmdarg)
+            sim.LoadFromParameterFile(cmdarg)
         Catch
             My.Computer.FileSystem.WriteAllText(errfilename, Now() & " EXEPARFILE.exe: " & "Failed to load simulation from parameter file" & vbCrLf, True)
             Return False
@@ -234,22 +234,22 @@ Module MainExecuteMACROParameterFile
     ''' e.g. "C:\data\rain.bin" becomes "&lt;appdir&gt;\rain.bin" if that exists. Otherwise the
     ''' stored path must exist.
     ''' </summary>
-    Private Function CheckForDrivingData(ByRef m_sim As CMACROSimulation, ByVal errfile As String) As Boolean
+    Private Function CheckForDrivingData(ByRef sim As CMACROSimulation, ByVal errfile As String) As Boolean
         Try
             With My.Computer.FileSystem
 
                 '++Check for forcing file
-                If .FileExists(My.Application.Info.DirectoryPath & "\" & Path.GetFileName(m_sim.Setup.RainfallFile)) Then
-                    m_sim.Setup.RainfallFile = My.Application.Info.DirectoryPath & "\" & Path.GetFileName(m_sim.Setup.RainfallFile)
-                ElseIf Not .FileExists(m_sim.Setup.RainfallFile) Then
-                    .WriteAllText(errfile, Now() & " EXEPARFILE.exe Rainfall file not found: " & m_sim.Setup.RainfallFile & vbCrLf, True)
+                If .FileExists(My.Application.Info.DirectoryPath & "\" & Path.GetFileName(sim.Setup.RainfallFile)) Then
+                    sim.Setup.RainfallFile = My.Application.Info.DirectoryPath & "\" & Path.GetFileName(sim.Setup.RainfallFile)
+                ElseIf Not .FileExists(sim.Setup.RainfallFile) Then
+                    .WriteAllText(errfile, Now() & " EXEPARFILE.exe Rainfall file not found: " & sim.Setup.RainfallFile & vbCrLf, True)
                     Return False
                 End If
 
-                If .FileExists(My.Application.Info.DirectoryPath & "\" & Path.GetFileName(m_sim.Setup.MetFile)) Then
-                    m_sim.Setup.MetFile = My.Application.Info.DirectoryPath & "\" & Path.GetFileName(m_sim.Setup.MetFile)
-                ElseIf Not .FileExists(m_sim.Setup.MetFile) Then
-                    .WriteAllText(errfile, Now() & " EXEPARFILE.exe Met file file not found: " & m_sim.Setup.MetFile & vbCrLf, True)
+                If .FileExists(My.Application.Info.DirectoryPath & "\" & Path.GetFileName(sim.Setup.MetFile)) Then
+                    sim.Setup.MetFile = My.Application.Info.DirectoryPath & "\" & Path.GetFileName(sim.Setup.MetFile)
+                ElseIf Not .FileExists(sim.Setup.MetFile) Then
+                    .WriteAllText(errfile, Now() & " EXEPARFILE.exe Met file file not found: " & sim.Setup.MetFile & vbCrLf, True)
                     Return False
                 End If
 
