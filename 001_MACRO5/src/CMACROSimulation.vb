@@ -342,7 +342,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
         ' multiplication overflows.
         K2 = K2 - 1721424
         K2 = K2 * 24 * 60 + hour * 60 + min
-        JulianDate = CInt(K2)
+        JulianDate = K2
 
     End Function
 

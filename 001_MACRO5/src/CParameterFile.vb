@@ -820,7 +820,7 @@
             ' Fixed offsets for yyyy-MM-dd HH:mm: year at characters 1-4, month 6-7, day 9-10,
             ' hour 12-13, minute 15-16. A year not written with four digits shifts every later
             ' field. Seconds are always 0.
-            .EndDate = New Date((Left(str(i, 1), 4)), CInt(Mid(str(i, 1), 6, 2)), CInt((Mid(str(i, 1), 9, 2))), CInt(Mid(str(i, 1), 12, 2)), CInt(Mid(str(i, 1), 15, 2)), 0)
+            .EndDate = New Date(Left(str(i, 1), 4), CInt(Mid(str(i, 1), 6, 2)), CInt(Mid(str(i, 1), 9, 2)), CInt(Mid(str(i, 1), 12, 2)), CInt(Mid(str(i, 1), 15, 2)), 0)
             i += 1
             .MACROOutputFile = str(i, 1)
             i += 1
@@ -840,7 +840,7 @@
             i += 1
             .PeriodFile10 = str(i, 1)
             i += 1
-            .StartDate = New Date((Left((str(i, 1)), 4)), CInt(Mid(str(i, 1), 6, 2)), CInt(Mid(str(i, 1), 9, 2)), CInt(Mid(str(i, 1), 12, 2)), CInt(Mid(str(i, 1), 15, 2)), 0)
+            .StartDate = New Date(Left(str(i, 1), 4), CInt(Mid(str(i, 1), 6, 2)), CInt(Mid(str(i, 1), 9, 2)), CInt(Mid(str(i, 1), 12, 2)), CInt(Mid(str(i, 1), 15, 2)), 0)
 
             i += 1
             .RainfallFile = str(i, 1)

@@ -57,8 +57,8 @@ Option Explicit On
             ' Order matters. The thickness array and the boundary-condition arrays are resized
             ' before the thicknesses are recalculated from the current horizons.
             m_TotalLayers = Value
-            RedimensionZThick((Value))
-            MySimulation.IBConditions.RedimArrays((Value), False)
+            RedimensionZThick(Value)
+            MySimulation.IBConditions.RedimArrays(Value, False)
             CalculateLayerThickness(MySimulation.Options.sw_crust)
         End Set
     End Property
@@ -271,7 +271,7 @@ Option Explicit On
         With Me
             ' The array is rebuilt with zeroes, which the unit counting below relies on when it
             ' adds to each entry.
-            Call Me.RedimensionZThick((.TotalLayers - 1))
+            RedimensionZThick(.TotalLayers - 1)
             T1 = 0
             psd1 = 0
             Ksum = 0
@@ -280,7 +280,7 @@ Option Explicit On
                 ' The last horizon takes whatever is left, so the horizon counts always add up to
                 ' TotalLayers before the minimum-of-two adjustments.
                 If i = .NumberOfHorizons Then
-                    .Horizons.Item(i).NLayer = CShort(CSng(.TotalLayers) - T1)
+                    .Horizons.Item(i).NLayer = CShort(.TotalLayers - T1)
                 Else
                     ' Remaining layers are shared out in proportion to thickness over the
                     ' remaining depth, rounded down. Example: 20 layers, horizons 30, 50 and 20

@@ -1,7 +1,6 @@
 Imports MACRO5
 Imports System.Threading
 Imports System.IO
-Imports ADODB
 Module MainExecuteMACROParameterFile
 
     Private Declare Function GetWindow Lib "user32" (ByVal hwnd As Integer, ByVal wCmd As Integer) As Integer
@@ -59,7 +58,7 @@ Module MainExecuteMACROParameterFile
                 End If
 
                 '++Open macro parameters
-                Dim sim As New CMACROSimulation(CType(Nothing, Connection))
+                Dim sim As New CMACROSimulation(Nothing)
                 Console.WriteLine("Reading parameter file..." & vbCrLf)
                 If Not LoadFromParameterFile(sim, cmdArgs(0), errFileName) Then
                     Console.WriteLine(errmsg)
