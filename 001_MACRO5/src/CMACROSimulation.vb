@@ -403,40 +403,40 @@ Partial Public Class CMACROSimulation : Implements ICloneable
                 For I = 1 To m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count
                     AddValue(m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Item(I).Irrday, PAR, J)
                 Next
-                For I = 1 To 100 - (m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count)
+                For I = 1 To MaxMin.IrrigationEvents - (m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count)
                     AddValue(0.0!, PAR, J)
                 Next
 
                 For I = 1 To m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count
                     AddValue(m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Item(I).Amir, PAR, J)
                 Next
-                For I = 1 To 100 - (m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count)
+                For I = 1 To MaxMin.IrrigationEvents - (m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count)
                     AddValue(0.0!, PAR, J)
                 Next
 
                 For I = 1 To m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count
                     AddValue(m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Item(I).Irrstart, PAR, J)
                 Next
-                For I = 1 To 100 - (m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count)
+                For I = 1 To MaxMin.IrrigationEvents - (m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count)
                     AddValue(0.0!, PAR, J)
                 Next
 
                 For I = 1 To m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count
                     AddValue(m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Item(I).Irrend, PAR, J)
                 Next
-                For I = 1 To 100 - (m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count)
+                For I = 1 To MaxMin.IrrigationEvents - (m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count)
                     AddValue(0.0!, PAR, J)
                 Next
                 For I = 1 To m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count
                     AddValue(m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Item(I).Zfint, PAR, J)
                 Next
-                For I = 1 To 100 - (m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count)
+                For I = 1 To MaxMin.IrrigationEvents - (m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count)
                     AddValue(0.0!, PAR, J)
                 Next
                 For I = 1 To m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count
                     AddValue(m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Item(I).Conci, PAR, J)
                 Next
-                For I = 1 To 100 - (m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count)
+                For I = 1 To MaxMin.IrrigationEvents - (m_Irrigation.IrrigationYears.Item(IRR).Irrigations.Count)
                     AddValue(0.0!, PAR, J)
                 Next
                 ' The count lands at PAR(600), which is UBound(PAR) - 1, the element cleared and

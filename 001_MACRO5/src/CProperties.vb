@@ -370,7 +370,7 @@ Option Explicit On
             'CRUSTED SURFACE
             If sw_crust = 0 Then
                 NLND = 0
-                NLNL = CInt(.Horizons.Item(1).Thickness * 100 - 0)
+                NLNL = CInt(.Horizons.Item(1).Thickness * 100)
                 NN = 1
                 If NLNL <= 100 Then
                     While NLND <> NLNL
