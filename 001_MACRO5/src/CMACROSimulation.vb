@@ -560,9 +560,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
             Next
         End With
         ' The caller's collection variable is replaced through ByRef, not changed in place.
-        chaparentries = Nothing
         chaparentries = SortedEntries
-        SortedEntries = Nothing
 
     End Sub
 
@@ -610,7 +608,6 @@ Partial Public Class CMACROSimulation : Implements ICloneable
         tempdate = tempdate.AddMinutes(m_Setup.StartDate.Minute)
         ' D is one minute after the simulation start, on the JulianDate minute scale.
         D = JulianDate(tempdate.ToString("yyyy-MM-dd HH:mm")) + 1
-        tempdate = Nothing
         ' dd starts at 1 January of the start year and is moved forward for each crop from the
         ' previous crop's harvest day.
         dd = New Date(m_Setup.StartDate.Year, 1, 1)
@@ -781,7 +778,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
         Dim values(35) As Short
         Dim names(35) As String
 
-        strSwitch = New String("")
+        strSwitch = ""
 
         names(0) = "Averagex"
         names(1) = "Averaget"
@@ -1340,7 +1337,7 @@ Partial Public Class CMACROSimulation : Implements ICloneable
         Dim i, k, w, n, XF, rv As Short
 
         Dim strResult As String
-        strResult = New String("")
+        strResult = ""
 
         'determine number of lines of formatted data will be needed for a given ItemsPerLine 
         XF = CShort(Int(UBound(Values) / ItemsPerLine))

@@ -54,7 +54,6 @@ Public Class COutputs
             OutputRec1.Fields("Enabled").Value = x.Enabled
             OutputRec1.Fields("R_ID").Value = m_MySimulation.RunID
             OutputRec1.Update()
-            x = Nothing
             If Not SaveAs Then
                 OutputRec1.MoveNext()
             End If
@@ -89,7 +88,6 @@ Public Class COutputs
             OutputRec1.Fields("Enabled").Value = xLayered.Enabled
             OutputRec1.Fields("R_ID").Value = m_MySimulation.RunID
             OutputRec1.Update()
-            xLayered = Nothing
 
             ' The parent's Output()ID is read after Update, so the layer rows link to the row just
             ' written.
@@ -143,10 +141,8 @@ Public Class COutputs
 
 
         ' Any lists already in memory are discarded, so a reload never mixes old and new entries.
-        mvarSingleOutput = Nothing
         mvarSingleOutput = New collOutputs
 
-        mvarLayeredOutput = Nothing
         mvarLayeredOutput = New collOutputs
 
 
@@ -248,7 +244,6 @@ Public Class COutputs
 
         Next I
 
-        RecOutput = Nothing
     End Sub
 
     Property LayeredOutput() As collOutputs

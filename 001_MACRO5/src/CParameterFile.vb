@@ -82,7 +82,6 @@
         For horizon = 1 To n
             tmp &= "THICKNESS" & vbTab & horizon & vbTab & P.Horizons(horizon).Thickness & vbCrLf
         Next horizon
-        P = Nothing
         My.Computer.FileSystem.WriteAllText(filename, tmp, True, System.Text.Encoding.ASCII)
 
     End Sub
@@ -148,7 +147,6 @@
                 End If
             End If
         Next p
-        O = Nothing
         My.Computer.FileSystem.WriteAllText(filename, tmp, True)
     End Sub
     Friend Sub WriteSeparator(ByVal filename As String)
@@ -237,7 +235,6 @@
             tmp &= "ZP" & vbTab & horizon & vbTab & P.Zp(horizon) & vbCrLf
         Next horizon
 
-        P = Nothing
         My.Computer.FileSystem.WriteAllText(filename, tmp, True)
     End Sub
 
@@ -266,7 +263,6 @@
         tmp = tmp & "TEMPINI" & vbTab & O.sw_tempini & vbCrLf
         tmp = tmp & "TILEDRAIN" & vbTab & O.sw_tiledrain & vbCrLf
         tmp = tmp & "VARTENSION" & vbTab & O.sw_vartension & vbCrLf
-        O = Nothing
         My.Computer.FileSystem.WriteAllText(filename, tmp, True)
     End Sub
 
@@ -327,7 +323,6 @@
             tmp &= "ZKD" & vbTab & horizon & vbTab & S.SoluteHorizons(horizon).Zkd & vbCrLf
         Next horizon
 
-        S = Nothing
         My.Computer.FileSystem.WriteAllText(filename, tmp, True)
     End Sub
 
@@ -442,7 +437,6 @@
         For crop = 1 To n
             tmp &= "ZHMIN" & vbTab & crop & vbTab & C.Crops(crop).Zhmin & vbCrLf
         Next crop
-        C = Nothing
 
         My.Computer.FileSystem.WriteAllText(filename, tmp, True)
     End Sub
@@ -466,7 +460,6 @@
         tmp &= "SNOWMF" & vbTab & S.Snowmf & vbCrLf
         tmp &= "SPACE" & vbTab & S.Space_Renamed & vbCrLf
         tmp &= "ZMET" & vbTab & S.Zmet & vbCrLf
-        S = Nothing
         My.Computer.FileSystem.WriteAllText(filename, tmp, True)
     End Sub
 
@@ -501,7 +494,6 @@
         For layer = 1 To n
             tmp &= "THETAINI" & vbTab & layer & vbTab & IC.ThetaIni(layer) & vbCrLf
         Next layer
-        IC = Nothing
         My.Computer.FileSystem.WriteAllText(filename, tmp, True)
     End Sub
 
@@ -530,7 +522,6 @@
                 tmp &= "ZFINT" & vbTab & Irr.IrrigationYears(n).Irrigations(j).Zfint & vbCrLf
             Next j
         Next n
-        Irr = Nothing
         My.Computer.FileSystem.WriteAllText(filename, tmp, True)
     End Sub
 
@@ -561,7 +552,6 @@
         ' TOTPHYSLAYER is written, but LoadSetup sets TotPhysLayer from NUMLAYERS instead.
         tmp &= "TOTPHYSLAYER" & vbTab & S.TotPhysLayer & vbCrLf
 
-        S = Nothing
         My.Computer.FileSystem.WriteAllText(filename, tmp, True)
     End Sub
 
@@ -581,7 +571,6 @@
         ' Row 5 is not read back. LoadGeneralParameters leaves i on it, and the caller's step of 3
         ' passes over it.
         tmp &= "NLAYER" & vbTab & G.NLayer & vbCrLf
-        G = Nothing
         My.Computer.FileSystem.WriteAllText(filename, tmp, True)
     End Sub
 
@@ -627,7 +616,6 @@
             tmp &= "TILLLAY" & vbTab & i & vbTab & T.TillageData(i).TillLay & vbCrLf
         Next i
 
-        T = Nothing
         My.Computer.FileSystem.WriteAllText(filename, tmp, True)
     End Sub
 

@@ -255,7 +255,6 @@ Option Explicit On
     End Function
 
     Public Sub RedimensionZThick(ByVal i As Integer)
-        m_ZThick = Nothing
         ' ReDim(i) gives elements 0 to i, so callers pass the layer count minus one.
         ReDim m_ZThick(i)
     End Sub
